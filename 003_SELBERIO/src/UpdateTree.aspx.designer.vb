@@ -1,0 +1,15 @@
+Option Strict On
+Option Explicit On
+
+
+Partial Public Class UpdateTree
+    
+    '''<summary>
+    '''output control.
+    '''</summary>
+    '''<remarks>
+    '''Auto-generated field.
+    '''To modify move field declaration from designer file to code-behind file.
+    '''</remarks>
+    Protected WithEvents output As Global.System.Web.UI.WebControls.Literal
+End Class

@@ -1,0 +1,4 @@
+Option Strict On
+Option Explicit On
+Partial Public Class copy
+End Class
