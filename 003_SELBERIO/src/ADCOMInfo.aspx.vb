@@ -46,7 +46,7 @@ Public Class ADCOMInfo
 
             Case "GETGROUPSOFTHEUSER"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.OT_USER_GROUPS, sDomain, sUser)
+                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_GROUPS_OF_THE_USER, sDomain, sUser)
                     Session("SK_AD_COM_RETVAL") = tmp
                 Catch ex As Exception
                     Session("SK_AD_COM_RETERROR") = "Can't get group membership of user " & sUser & " using HTTPCommanderADSI COM. Error: " & ex.Message
@@ -54,7 +54,7 @@ Public Class ADCOMInfo
 
             Case "GETHOMEDIR"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.OT_USER_HOMEDIR, sDomain, sUser)
+                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, sDomain, sUser)
                     Session("SK_AD_COM_RETVAL") = tmp
                 Catch ex As Exception
                     Session("SK_AD_COM_RETERROR") = "Can't get home dir of user " & sUser & " using HTTPCommanderADSI COM. Error: " & ex.Message
@@ -62,7 +62,7 @@ Public Class ADCOMInfo
 
             Case "GETMEMBERSOFTHEDOMAIN"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.OT_USERS, sDomain)
+                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_MEMBERS_OF_THE_DOMAIN, sDomain)
                     If Not tmp Is Nothing Then
                         Session("SK_AD_COM_RETVAL") = tmp
                     Else
@@ -74,7 +74,7 @@ Public Class ADCOMInfo
 
             Case "GETGROUPSOFTHEDOMAIN"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.OT_GROUPS, sDomain)
+                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_GROUPS_OF_THE_DOMAIN, sDomain)
                     If Not tmp Is Nothing Then
                         Session("SK_AD_COM_RETVAL") = tmp
                     Else

@@ -60,8 +60,8 @@ Public Class StartPage
                 ENGLISHLocalizer = New Localizer(CURPATH & "\languages\English.xml")
                 If USE_FTP_UPLOAD_DOWNLOAD Then
                     Try
-                        garmeTix.FTPOperation(garmeTix.ADSIOperationType.DeleteFolder, "", FTPROOT & "/SELBERIO", "", "", True, True)
-                        garmeTix.FTPOperation(garmeTix.ADSIOperationType.AddFolder, "", FTPROOT, "SELBERIO", "", True, True)
+                        garmeTix.FTPOperation(garmeTix.ADSIOperationType.DELETE_ENTRY, "", FTPROOT & "/SELBERIO", "", "", True, True)
+                        garmeTix.FTPOperation(garmeTix.ADSIOperationType.ADD_VIRTUAL_DIR, "", FTPROOT, "SELBERIO", "", True, True)
                     Catch ex As Exception
 
                     End Try
@@ -158,7 +158,7 @@ Public Class StartPage
                             Groups = Session("SK_AD_COM_RETVAL")
                         End If
                     Else
-                        Groups = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GetGroupsOfTheUser, Domain, UserName, mesg)
+                        Groups = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GET_GROUPS_OF_THE_USER, Domain, UserName, mesg)
                     End If
                     If mesg <> "" Then
                         lbl1.Text = "Can't get group names of the logged on user. Returned error's description: " & mesg & " See Troubleshooting section in readme.htm how to fix it!<BR>"
@@ -289,7 +289,7 @@ Public Class StartPage
                                     GetNewHomePaths = Session("SK_AD_COM_RETVAL")
                                 End If
                             Else
-                                GetNewHomePaths = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GetHomeDir, Domain, UserName, mesg)
+                                GetNewHomePaths = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, Domain, UserName, mesg)
                             End If
                             AccessFolderLocation(i) = GetNewHomePaths
                             FoundAllAccessableFolders = True
@@ -455,14 +455,14 @@ Public Class StartPage
         tmpPropertyAccess.Name = PropertyArray(0)
         tmpPropertyAccess.Access = 0
         If (PropertyArray(1).ToUpper.IndexOf("READ") <> -1) Then
-            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or PropertyUsersAccess.ReadAccess
+            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or AccessType.READ
         End If
         If (PropertyArray(1).ToUpper.IndexOf("WRITE") <> -1) Then
-            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or PropertyUsersAccess.WriteAccess
+            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or AccessType.WRITE
         End If
         If (PropertyArray(1).ToUpper.IndexOf("FULL") <> -1) Then
-            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or PropertyUsersAccess.ReadAccess
-            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or PropertyUsersAccess.WriteAccess
+            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or AccessType.READ
+            tmpPropertyAccess.Access = tmpPropertyAccess.Access Or AccessType.WRITE
         End If
         Return tmpPropertyAccess
     End Function

@@ -54,7 +54,7 @@ Public Class AddProperties
             End While
         End If
         For Each pa As PropertyAccess In Session("SK_CURRENT_FOLDER").Properties
-            If (pa.Access And PropertiesAccessEnum.WritePermitted) Then
+            If (pa.Access And AccessType.WRITE) Then
                 For Each d As CustomProperty In CustomProperties
                     If String.Compare(d.Name, pa.Name, True) = 0 Then
                         Try

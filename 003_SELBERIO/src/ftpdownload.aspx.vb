@@ -67,7 +67,7 @@ Public Class Ftpdownload
                 'Download directory
                 If Directory.Exists(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & filename) Then
                     Try
-                        CopyFolder(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & filename, todir & "\" & filename)
+                        CopyFolder(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & filename, todir & "\" & filename, False)
                     Catch ex As Exception
                         Session("SK_ERROR_MESSAGE") &= String.Format(Session("SK_LANGUAGE").GetText("COMMON", "ERROR_WHILE_COPYING"), filename) & Session("SK_LANGUAGE").GetText("COMMON", "ERROR_DESCRIPTION") & ex.Message
                     End Try

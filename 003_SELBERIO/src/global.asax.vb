@@ -480,7 +480,7 @@ Public Class [Global]
         ' saved.
         If Main.USE_FTP_UPLOAD_DOWNLOAD Then
             Try
-                garmeTix.Module1.FTPOperation(ADSIOperationType.DeleteFolder, "", Main.FTPROOT & "/SELBERIO/" & Session("SK_TEMP_IND"), "", "", True, True)
+                garmeTix.Module1.FTPOperation(ADSIOperationType.DELETE_ENTRY, "", Main.FTPROOT & "/SELBERIO/" & Session("SK_TEMP_IND"), "", "", True, True)
             Catch ex As Exception
             End Try
         End If

@@ -85,7 +85,7 @@ Public Class groupsinfo
             ret = CType(Session("SK_AD_COM_RETERROR"), String)
             If ret = "" Then outadsi = CType(Session("SK_AD_COM_RETVAL"), Object())
         Else
-            outadsi = garmeTix.Module1.ADGetInfo(garmeTix.Module1.ADSIOperationType.GETMEMBERSOFTHEDOMAIN, domainname, , ret)
+            outadsi = garmeTix.Module1.ADGetInfo(garmeTix.Module1.ADSIOperationType.GET_MEMBERS_OF_THE_DOMAIN, domainname, , ret)
         End If
         If ret <> "" Then
             output.Text += "Cant' get users of the domain. Error: " & ret & "<BR>"
@@ -108,7 +108,7 @@ Public Class groupsinfo
             ret = CType(Session("SK_AD_COM_RETERROR"), String)
             If ret = "" Then outadsi2 = CType(Session("SK_AD_COM_RETVAL"), Object())
         Else
-            outadsi2 = garmeTix.Module1.ADGetInfo(garmeTix.Module1.ADSIOperationType.GETGROUPSOFTHEDOMAIN, domainname, , ret)
+            outadsi2 = garmeTix.Module1.ADGetInfo(garmeTix.Module1.ADSIOperationType.GET_GROUPS_OF_THE_DOMAIN, domainname, , ret)
         End If
         If ret <> "" Then
             output.Text += "Cant' get groups of the domain. Error: " & ret & "<BR>"

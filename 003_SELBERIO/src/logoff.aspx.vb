@@ -41,7 +41,7 @@ Public Class logoff
             Try
                 ' Skipped when dontclose is given, which keeps this session's folder under
                 ' FTPROOT/SELBERIO.
-                FTPOperation(ADSIOperationType.Delete, "", FTPROOT & "/SELBERIO/" & Session("SK_TEMP_IND"), "", "", True, True)
+                FTPOperation(ADSIOperationType.DELETE_ENTRY, "", FTPROOT & "/SELBERIO/" & Session("SK_TEMP_IND"), "", "", True, True)
             Catch ex As Exception
             End Try
 

@@ -52,13 +52,12 @@ Public Module Main
     End Function
 
     Public Function GoodCreateDirectory(ByVal path As String, ByVal lpSecurityAttributes As Integer)
-        ' The native call below skips the managed file permission checks, so write access is
-        ' demanded here first.
+        ' Write access is demanded here first.
         Dim f As New System.Security.Permissions.FileIOPermission(System.Security.Permissions.FileIOPermissionAccess.Write, path)
         f.Demand()
-        ' The Boolean result is not returned, so callers learn of failure only by checking whether
-        ' the folder exists.
-        CreateDirectory(path, lpSecurityAttributes)
+        ' Nothing is returned, so callers learn of failure only by checking whether the folder
+        ' exists or by the exception.
+        System.IO.Directory.CreateDirectory(path)
     End Function
 
 

@@ -602,7 +602,7 @@ Public Class usermanager
                     RetVal = Session("SK_AD_COM_RETVAL")
                 End If
             Else
-                cmd = ADSIOperationType.ADS_GET_INFO_GROUP_LIST
+                cmd = ADSIOperationType.GET_GROUPS_OF_THE_DOMAIN
                 value = ""
                 RetVal = ADGetInfo(cmd, domain, value, errortext)
             End If
@@ -614,7 +614,7 @@ Public Class usermanager
                     RetVal = Session("SK_AD_COM_RETVAL")
                 End If
             Else
-                cmd = ADSIOperationType.ADS_GET_INFO_USERS_LIST
+                cmd = ADSIOperationType.GET_MEMBERS_OF_THE_DOMAIN
                 value = ""
                 RetVal = ADGetInfo(cmd, domain, value, errortext)
             End If
@@ -657,7 +657,7 @@ Public Class usermanager
                     errortext = Session("SK_AD_COM_RETERROR")
                     homePath = Session("SK_AD_COM_RETVAL")
                 Else
-                    homePath = ADGetInfo(ADSIOperationType.ADS_GET_INFO_USER_HOMEDIRECTORY, domain, value, errortext)
+                    homePath = ADGetInfo(ADSIOperationType.GET_HOME_DIR, domain, value, errortext)
                 End If
                 If homePath <> "" Then
                     lblDetectedHomeDirectory.Text = "Detected Home Path for " & value & " user is '" & homePath & "'"

@@ -1,0 +1,1 @@
+<%@ Application Inherits="SELBERIO.Global" Language="vb" %>

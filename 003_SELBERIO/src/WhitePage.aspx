@@ -1,0 +1,2 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.WhitePage" %>
+<html><body></body></html>

@@ -1,0 +1,3 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.logofflast" %>
+<html><head><title>SELBERIO</title></head>
+<body><%= Request.QueryString("LogoffMessage") %></body></html>
