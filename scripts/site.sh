@@ -5,6 +5,7 @@
 #   scripts/site.sh start     start nginx + fastcgi-mono-server4 on 127.0.0.1:$PORT (default 8080)
 #   scripts/site.sh stop      stop them
 #   scripts/site.sh test      install, build, start a copy of the site, run all tests, stop it
+#                             (KEEP=1 leaves that copy running; xunit arguments may follow)
 # SITE (default 003_SELBERIO/src) is the folder served; RUN (default /tmp/selberio-$PORT) holds
 # the servers' sockets, logs and pid files.
 set -u
@@ -44,6 +45,7 @@ http {
   uwsgi_temp_path $RUN/uwsgi;
   scgi_temp_path $RUN/scgi;
   client_max_body_size 0;
+  large_client_header_buffers 4 64k;
   server {
     listen 127.0.0.1:$PORT;
     root $SITE;
@@ -55,6 +57,8 @@ http {
       fastcgi_pass unix:$RUN/fcgi.sock;
       fastcgi_request_buffering off;
       fastcgi_read_timeout 600;
+      fastcgi_buffer_size 64k;
+      fastcgi_buffers 16 64k;
     }
   }
 }
@@ -83,6 +87,7 @@ stop() {
 runtests() {
   install
   build
+  stop 2>/dev/null
   rm -rf "$RUN" && mkdir -p "$RUN/site"
   (cd "$ROOT/003_SELBERIO/src" && tar cf - --exclude=obj --exclude='*.vb' --exclude='*.VB' --exclude='*.vbproj' .) | tar xf - -C "$RUN/site"
   sed -i "s#/var/lib/selberio/temp#$RUN/temp#; s#/var/lib/selberio/data#$RUN/data#" "$RUN/site/web.config"
@@ -92,7 +97,7 @@ runtests() {
   SELBERIO_URL=http://127.0.0.1:$PORT/ SELBERIO_RUN=$RUN MONO_IOMAP=all \
     mono "$xunit" "$ROOT/tests/bin/SELBERIO.Tests.dll" -noappdomain -nologo -xml "$RUN/results.xml" "$@"
   local rc=$?
-  stop
+  [ -n "${KEEP:-}" ] || stop
   python3 - "$RUN/results.xml" <<'PY'
 import sys, xml.etree.ElementTree as ET
 try:
@@ -109,6 +114,6 @@ case "${1:-}" in
   build) install; build ;;
   start) install; build; start ;;
   stop) stop ;;
-  test) shift; PORT=${TEST_PORT:-8091}; RUN=/tmp/selberio-test-$PORT; runtests "$@" ;;
+  test) shift; PORT=${TEST_PORT:-8091}; RUN=/SELBERIO-TEST-$PORT; runtests "$@" ;;
   *) echo "usage: $0 install|build|start|stop|test [xunit args]"; exit 2 ;;
 esac

@@ -1,3 +1,3 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.logofflast" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.logofflast" ValidateRequest="false" %>
 <html><head><title>SELBERIO</title></head>
 <body><%= Request.QueryString("LogoffMessage") %></body></html>
