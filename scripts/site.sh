@@ -25,7 +25,7 @@ install() {
 }
 
 build() {
-  ( cd "$ROOT" && flock /tmp/selberio-build.lock dotnet build -nologo -v q "$ROOT/tests/SELBERIO.Tests.vbproj" ) || exit 1
+  flock /tmp/selberio-build.lock dotnet build -nologo -v q "$ROOT/tests/SELBERIO.Tests.vbproj" || exit 1
 }
 
 start() {
@@ -86,16 +86,21 @@ stop() {
 # $RUN, so a run starts from empty data and leaves the checkout alone.
 runtests() {
   install
-  build
   stop 2>/dev/null
-  rm -rf "$RUN" && mkdir -p "$RUN/site"
+  rm -rf "$RUN" && mkdir -p "$RUN/site" "$RUN/tests"
+  # Built and copied under one lock, so that another build can't change the files half-way.
+  exec 9>/tmp/selberio-build.lock
+  flock 9
+  dotnet build -nologo -v q "$ROOT/tests/SELBERIO.Tests.vbproj" | grep -E "error|rror\(s\)" ; [ "${PIPESTATUS[0]}" = 0 ] || exit 1
   (cd "$ROOT/003_SELBERIO/src" && tar cf - --exclude=obj --exclude='*.vb' --exclude='*.VB' --exclude='*.vbproj' .) | tar xf - -C "$RUN/site"
+  cp -r "$ROOT/tests/bin/." "$RUN/tests/"
+  flock -u 9
   sed -i "s#/var/lib/selberio/temp#$RUN/temp#; s#/var/lib/selberio/data#$RUN/data#" "$RUN/site/web.config"
   SITE=$RUN/site start >/dev/null
   local xunit
   xunit=$(ls ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe)
   SELBERIO_URL=http://127.0.0.1:$PORT/ SELBERIO_RUN=$RUN MONO_IOMAP=all \
-    mono "$xunit" "$ROOT/tests/bin/SELBERIO.Tests.dll" -noappdomain -nologo -xml "$RUN/results.xml" "$@"
+    mono "$xunit" "$RUN/tests/SELBERIO.Tests.dll" -noappdomain -nologo -xml "$RUN/results.xml" "$@"
   local rc=$?
   [ -n "${KEEP:-}" ] || stop
   python3 - "$RUN/results.xml" <<'PY'
