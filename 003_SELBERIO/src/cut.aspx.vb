@@ -43,6 +43,7 @@ Partial Public Class cut
         ' Only this request's failures are shown, because each skipped item appends its own
         ' message.
         Session("SK_ERROR_MESSAGE") = ""
+        Session("SK_ITEMS_IN_BUFFER").Clear()
         Dim I As Integer = 0
         ' Fields must be numbered from 0 without gaps, since the loop stops at the first
         ' missing "id" index. Only a value of "1" marks an item as ticked.

@@ -272,31 +272,31 @@ Public Module Main
         ' UTF-32 byte orders are tested before the two-byte ones because FF FE 00 00 also starts
         ' with FF FE. Checked in the other order, a UTF-32 little-endian file would be read as
         ' UTF-16.
-        If Arr.Length >= 4 AndAlso Arr(0) = &HFF And Arr(1) = &HFE And Arr(2) = 0 And Arr(3) = 0 Then
+        If Arr.Length >= 4 AndAlso Arr(0) = &HFF AndAlso Arr(1) = &HFE AndAlso Arr(2) = 0 AndAlso Arr(3) = 0 Then
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
-        If Arr.Length >= 4 AndAlso Arr(0) = 0 And Arr(1) = 0 And Arr(2) = &HFE And Arr(3) = &HFF Then
+        If Arr.Length >= 4 AndAlso Arr(0) = 0 AndAlso Arr(1) = 0 AndAlso Arr(2) = &HFE AndAlso Arr(3) = &HFF Then
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
-        If Arr.Length >= 4 AndAlso Arr(0) = 41 And Arr(1) = 0 And Arr(2) = 0 And Arr(3) = 0 Then
+        If Arr.Length >= 4 AndAlso Arr(0) = 41 AndAlso Arr(1) = 0 AndAlso Arr(2) = 0 AndAlso Arr(3) = 0 Then
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
-        If Arr.Length >= 4 AndAlso Arr(0) = 0 And Arr(1) = 0 And Arr(2) = 0 And Arr(3) = 41 Then
+        If Arr.Length >= 4 AndAlso Arr(0) = 0 AndAlso Arr(1) = 0 AndAlso Arr(2) = 0 AndAlso Arr(3) = 41 Then
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
-        If Arr.Length >= 3 AndAlso Arr(0) = &HEF And Arr(1) = &HBB And Arr(2) = &HBF Then
+        If Arr.Length >= 3 AndAlso Arr(0) = &HEF AndAlso Arr(1) = &HBB AndAlso Arr(2) = &HBF Then
             Return System.Text.Encoding.GetEncoding("UTF-8")
         End If
-        If Arr.Length >= 2 AndAlso Arr(0) = &HFF And Arr(1) = &HFE Then
+        If Arr.Length >= 2 AndAlso Arr(0) = &HFF AndAlso Arr(1) = &HFE Then
             Return System.Text.Encoding.GetEncoding("UTF-16")
         End If
-        If Arr.Length >= 2 AndAlso Arr(0) = &HFE And Arr(1) = &HFF Then
+        If Arr.Length >= 2 AndAlso Arr(0) = &HFE AndAlso Arr(1) = &HFF Then
             Return System.Text.Encoding.BigEndianUnicode
         End If
-        If Arr.Length >= 2 AndAlso Arr(0) = 41 And Arr(1) = 0 Then
+        If Arr.Length >= 2 AndAlso Arr(0) = 41 AndAlso Arr(1) = 0 Then
             Return System.Text.Encoding.GetEncoding("UTF-16")
         End If
-        If Arr.Length >= 2 AndAlso Arr(0) = 0 And Arr(1) = 41 Then
+        If Arr.Length >= 2 AndAlso Arr(0) = 0 AndAlso Arr(1) = 41 Then
             Return System.Text.Encoding.BigEndianUnicode
         End If
         ' No pattern matched, including arrays shorter than two bytes. Such bytes are read as code
