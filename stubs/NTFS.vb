@@ -60,6 +60,9 @@ Namespace NTFS
 
         Default Public ReadOnly Property Item(ByVal name As String) As StreamInfo
             Get
+                ' Stream names don't tell case: an existing stream keeps the case it was made with.
+                Dim i As Integer = IndexOf(name)
+                If i <> -1 Then name = Names()(i)
                 Return New StreamInfo(Store, name)
             End Get
         End Property

@@ -114,9 +114,9 @@ Public Class AddProperties
                                 Next
                                 output.Text += "</select>"
                             Case "COMBOBOX"
-                                Dim def_value As String = ""
+                                Dim def_value As String = value
                                 For Each v As String In d.Items
-                                    If String.Compare(v, value, True) <> 0 Then
+                                    If String.Compare(v, value, True) = 0 Then
                                         def_value = v
                                     End If
                                 Next
@@ -194,6 +194,7 @@ Public Class AddProperties
         Session("SK_ERROR_MESSAGE") = ""
 
         For Each d As PropertyAccess In Session("SK_CURRENT_FOLDER").Properties
+            If (d.Access And AccessType.WRITE) = 0 Then Continue For
             Dim OK As Boolean = True
             Dim Name As String
             Dim Value As String
