@@ -1,8 +1,11 @@
 ' STAND-IN: a small replacement for the zip component (dzlib.CDZIPLib.CDZipNET / CDUnZipNET) that
 ' SELBERIO's zip pages drive. The real component can't be had here; this one keeps only the
-' members those pages call and does the zip work with System.IO.Compression.
+' members those pages call. Archives are read with System.IO.Compression and written with
+' SharpZipLib, because Mono's System.IO.Compression compresses every entry and can't store one.
 Imports System.IO
 Imports System.IO.Compression
+Imports ICSharpCode.SharpZipLib.Zip
+Imports ZipFile = ICSharpCode.SharpZipLib.Zip.ZipFile
 Imports System.Text.RegularExpressions
 
 Namespace dzlib.CDZIPLib
@@ -79,6 +82,8 @@ Namespace dzlib.CDZIPLib
                 filterDir = If(f.Contains("/"), f.Substring(0, f.LastIndexOf("/") + 1), "")
                 filterName = f.Substring(filterDir.Length)
             End If
+            ' The archive being written is never taken into itself.
+            Dim self As String = If(ZIPFile = "", "", Path.GetFullPath(ZIPFile.Replace("\", "/")))
             For Each item As String In SplitItems(ItemList)
                 Dim folder As String = Path.GetDirectoryName(item.Replace("\", "/"))
                 Dim pattern As String = Path.GetFileName(item.Replace("\", "/"))
@@ -86,7 +91,7 @@ Namespace dzlib.CDZIPLib
                 Dim options As SearchOption = If(RecurseFlag, SearchOption.AllDirectories, SearchOption.TopDirectoryOnly)
                 For Each file As String In Directory.GetFiles(folder, "*", options)
                     Dim rel As String = EntryName(file.Substring(folder.Length).TrimStart("/"c, "\"c))
-                    If Not MatchesWildcard(Path.GetFileName(file), pattern) Then Continue For
+                    If Not MatchesWildcard(Path.GetFileName(file), pattern) OrElse Path.GetFullPath(file) = self Then Continue For
                     If filterDir IsNot Nothing AndAlso Not (rel.StartsWith(filterDir, StringComparison.OrdinalIgnoreCase) AndAlso MatchesWildcard(Path.GetFileName(rel), filterName)) Then Continue For
                     found(If(NoDirectoryNamesFlag, Path.GetFileName(rel), rel)) = file
                 Next
@@ -111,15 +116,15 @@ Namespace dzlib.CDZIPLib
             Return False
         End Function
 
-        Private Function OpenArchive(ByVal mode As ZipArchiveMode) As ZipArchive
+        Private Function OpenArchive(ByVal create As Boolean) As ZipFile
             Try
-                Return New ZipArchive(New FileStream(ZIPFile, If(mode = ZipArchiveMode.Create, FileMode.Create, FileMode.Open), FileAccess.ReadWrite), mode)
-            Catch ex As InvalidDataException
+                If create Then Return ICSharpCode.SharpZipLib.Zip.ZipFile.Create(ZIPFile.Replace("\", "/"))
+                Return New ZipFile(ZIPFile.Replace("\", "/"))
+            Catch ex As ZipException
                 ErrorCode = 3
-            Catch ex As IOException
-                ErrorCode = If(mode = ZipArchiveMode.Create, 15, 18)
-            Catch ex As UnauthorizedAccessException
-                ErrorCode = If(mode = ZipArchiveMode.Create, 15, 18)
+            Catch ex As Exception
+                ' A missing, locked or unnamed archive file.
+                ErrorCode = If(create, 15, 18)
             End Try
             Return Nothing
         End Function
@@ -127,43 +132,48 @@ Namespace dzlib.CDZIPLib
         Private Sub AddItems()
             Dim items As SortedDictionary(Of String, String) = Collect()
             If items.Count = 0 Then ErrorCode = 12 : Return
-            Dim archive As ZipArchive = OpenArchive(If(File.Exists(ZIPFile), ZipArchiveMode.Update, ZipArchiveMode.Create))
+            Dim archive As ZipFile = OpenArchive(Not File.Exists(ZIPFile))
             If archive Is Nothing Then Return
-            Using archive
+            Try
+                CType(archive.EntryFactory, ZipEntryFactory).IsUnicodeText = True
+                archive.BeginUpdate()
                 For Each item As KeyValuePair(Of String, String) In items
-                    Dim old As ZipArchiveEntry = archive.GetEntry(item.Key)
+                    ' An entry of the same name is replaced.
                     If item.Value Is Nothing Then
-                        If old Is Nothing Then archive.CreateEntry(item.Key)
-                        Continue For
+                        archive.AddDirectory(item.Key)
+                    Else
+                        Dim entry As ZipEntry = archive.EntryFactory.MakeFileEntry(item.Value, item.Key, True)
+                        entry.CompressionMethod = If(IsStored(item.Value), CompressionMethod.Stored, CompressionMethod.Deflated)
+                        archive.Add(New StaticDiskDataSource(item.Value), entry)
                     End If
-                    If old IsNot Nothing Then old.Delete()
-                    Dim level As CompressionLevel = If(IsStored(item.Value), CompressionLevel.NoCompression, If(CompressionFactor < 5, CompressionLevel.Fastest, CompressionLevel.Optimal))
-                    Try
-                        Dim entry As ZipArchiveEntry = archive.CreateEntry(item.Key, level)
-                        entry.LastWriteTime = File.GetLastWriteTime(item.Value)
-                        Using source As New FileStream(item.Value, FileMode.Open, FileAccess.Read, FileShare.ReadWrite), target As Stream = entry.Open()
-                            source.CopyTo(target)
-                        End Using
-                    Catch ex As IOException
-                        ErrorCode = 11
-                    End Try
                 Next
-            End Using
+                archive.CommitUpdate()
+            Catch ex As Exception
+                ErrorCode = 11
+            Finally
+                archive.Close()
+            End Try
         End Sub
 
         Private Sub DeleteItems()
             If Not File.Exists(ZIPFile) Then ErrorCode = 13 : Return
-            Dim archive As ZipArchive = OpenArchive(ZipArchiveMode.Update)
+            Dim archive As ZipFile = OpenArchive(False)
             If archive Is Nothing Then Return
             Dim removed As Boolean = False
-            Using archive
+            Try
+                archive.BeginUpdate()
                 For Each name As String In SplitItems(ItemList)
-                    For Each entry As ZipArchiveEntry In New List(Of ZipArchiveEntry)(archive.Entries)
-                        If String.Compare(entry.FullName, EntryName(name), True) = 0 Then entry.Delete() : removed = True
+                    For Each entry As ZipEntry In archive
+                        If String.Compare(EntryName(entry.Name), EntryName(name), True) = 0 Then archive.Delete(entry) : removed = True
                     Next
                 Next
-            End Using
-            If Not removed Then ErrorCode = 12
+                archive.CommitUpdate()
+            Catch ex As Exception
+                ErrorCode = 14
+            Finally
+                archive.Close()
+            End Try
+            If Not removed AndAlso ErrorCode = 0 Then ErrorCode = 12
         End Sub
     End Class
 
@@ -210,7 +220,7 @@ Namespace dzlib.CDZIPLib
                                 ReturnCount = archive.Entries.Count
                             Case DUZACTION.UNZIP_GETINDEXEDZIPINFO
                                 If UnZIPIndex < 0 OrElse UnZIPIndex >= archive.Entries.Count Then ErrorCode = 25 : Return
-                                zi_FileName = archive.Entries(UnZIPIndex).FullName
+                                zi_FileName = EntryName(archive.Entries(UnZIPIndex).FullName)
                                 zi_oSize = archive.Entries(UnZIPIndex).Length
                             Case DUZACTION.UNZIP_EXTRACT
                                 Extract(archive)
@@ -227,15 +237,20 @@ Namespace dzlib.CDZIPLib
         Private Sub Extract(ByVal archive As ZipArchive)
             Dim names As List(Of String) = SplitItems(Filespec)
             Dim matched As Boolean = False, skipped As Boolean = False
+            Dim folder As String = Path.GetFullPath(Destination.Replace("\", "/")).TrimEnd("/"c) & "/"
             For Each entry As ZipArchiveEntry In archive.Entries
+                Dim entryPath As String = EntryName(entry.FullName)
                 Dim wanted As Boolean = False
                 For Each name As String In names
-                    If MatchesWildcard(entry.FullName, EntryName(name)) Then wanted = True
+                    If MatchesWildcard(entryPath, EntryName(name)) Then wanted = True
                 Next
                 If Not wanted Then Continue For
                 matched = True
-                Dim target As String = Path.Combine(Destination.Replace("\", "/"), entry.FullName)
-                If entry.FullName.EndsWith("/") Then
+                ' Entries are taken relative to Destination; one that would land outside it is
+                ' left out.
+                Dim target As String = Path.GetFullPath(folder & entryPath.TrimStart("/"c))
+                If Not (target & "/").StartsWith(folder) Then skipped = True : Continue For
+                If entryPath.EndsWith("/") Then
                     Directory.CreateDirectory(target)
                     Continue For
                 End If

@@ -37,6 +37,12 @@ Public Class viewzipcontent
         Response.CacheControl = "No-cache"
 
         Session("SK_LANGUAGE").SetPage("VIEWZIPCONTENT")
+        ' From the list: the named archive in the current folder is the one shown here and the one
+        ' extractcontent.aspx works on.
+        If Request.QueryString("file") <> "" Then
+            Session("SK_ZIP_CONTENT_PATH") = Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR"))
+            Session("SK_ZIP_CONTENT_FILE") = DeleteDangerouseRoots(Request.QueryString("file"))
+        End If
     End Sub
 
 End Class

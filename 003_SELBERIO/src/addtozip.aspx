@@ -1,0 +1,2 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.addtozip" %>
+<html><body></body></html>

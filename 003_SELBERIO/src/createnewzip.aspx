@@ -1,0 +1,2 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.createnewzip" %>
+<html><body></body></html>

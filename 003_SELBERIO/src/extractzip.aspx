@@ -1,0 +1,2 @@
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.extractzip" %>
+<html><body></body></html>
