@@ -684,12 +684,13 @@ Public Module Main
     End Function
 
     ''' <summary>
-    ''' A backslash takes precedence over a slash. Example: "c:\x\y.txt" gives "y.txt". With no
-    ''' separator the whole string is returned.
+    ''' The part after the last backslash or slash (Mono joins listed names to "c:\x\" with a slash:
+    ''' "c:\x\/y.txt"). Example: "c:\x\y.txt" gives "y.txt". With no separator the whole string is
+    ''' returned.
     ''' </summary>
     Public Function GetName(ByVal Path As String) As String
         If (Path.IndexOf("\") <> -1) Then
-            Return (Mid(Path, InStrRev(Path, "\", -1, CompareMethod.Binary) + 1))
+            Return (Mid(Path, Math.Max(InStrRev(Path, "\", -1, CompareMethod.Binary), InStrRev(Path, "/", -1, CompareMethod.Binary)) + 1))
         Else
             If (Path.IndexOf("/") <> -1) Then
                 Return (Mid(Path, InStrRev(Path, "/", -1, CompareMethod.Binary) + 1))
