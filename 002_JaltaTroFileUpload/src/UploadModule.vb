@@ -633,7 +633,6 @@ Public Class UploadModule
                     ' The first speed sample counts the preloaded bytes as if they arrived in the
                     ' first window.
                     bytesDone = currentPos
-                    SetCurrentSize(currentsizekey, 0)
                     setSecondsDone(SecondsDoneKey, 0)
 
                     ' Основной цикл - пока другие аргументы не поступят - прочесываем считанный буфер
@@ -758,6 +757,10 @@ Public Class UploadModule
                                     searchPos = data_start
                                 End If
                             End If
+                            If data_start = -1 Then
+                                readNext = True
+                                writingfile = True
+                            End If
                         End If
 
                         ' Поиск конечного Boundary
@@ -829,14 +832,13 @@ Public Class UploadModule
                                     End If
                                 ElseIf file_end > chunk_start Then
                                     If Not header._partFilename Is Nothing Then
-                                        writer.Write(rr, chunk_start, file_end - chunk_start - 2)
+                                        writer.Write(rr, chunk_start, file_end - chunk_start)
+                                        writer.BaseStream.SetLength(writer.BaseStream.Length - 2)
                                     Else
                                         EnsureCapacity(decodedFormBuffer, decodedBufferLen, file_end - chunk_start)
                                         Array.Copy(rr, chunk_start, decodedFormBuffer, decodedBufferLen, file_end - chunk_start)
                                         decodedBufferLen = decodedBufferLen + (file_end - chunk_start)
                                     End If
-                                    writingfile = True
-                                    readNext = True
                                 ElseIf Not header._partFilename Is Nothing Then
                                     writer.BaseStream.SetLength(writer.BaseStream.Length - (chunk_start - file_end + 2))
                                 Else
