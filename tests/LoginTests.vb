@@ -42,6 +42,11 @@ Public Class LoginTests
         Assert.Contains(root, b.GetPage("Default.aspx?ShowFolders=1&User=" & name))
         b.GetPage("Default.aspx?User=" & name & "&Password=pw")
         Assert.EndsWith("/main.aspx", b.LastUri.AbsolutePath)
+        ' A path that starts with the folder's name opens its sub-folder.
+        Directory.CreateDirectory(root & "/SUB")
+        Dim fresh As New Browser
+        fresh.Post("Default.aspx", "User", name, "Password", "pw", "path", "\" & Path.GetFileName(root) & "\SUB")
+        Assert.Contains("value=""\" & Path.GetFileName(root) & "\SUB""", fresh.GetPage("list.aspx"))
     End Sub
 
     <Fact>

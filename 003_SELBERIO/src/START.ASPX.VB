@@ -366,7 +366,7 @@ Public Class StartPage
             Session("SK_DIR") = ""
         Else
             If DirectAccess = DirectAccessType.ByName Then
-                Session("SK_DIR") = DisCorrectPath(DeleteDangerouseRoots(CutRoot(originalPath, Session("SK_ROOT_NAME"))))
+                Session("SK_DIR") = DisCorrectPath(DeleteDangerouseRoots(CutRoot(originalPath, Session("SK_CURRENT_FOLDER").folderName)))
             Else
                 If DirectAccess = DirectAccessType.ByLocation Then
                     Session("SK_DIR") = DisCorrectPath(DeleteDangerouseRoots(CutRoot(originalPath, Session("SK_ROOT"))))
