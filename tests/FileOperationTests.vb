@@ -15,11 +15,10 @@ Public Class FileOperationTests
         Return p
     End Function
 
-    ''' <summary>The message an action left, which list.aspx shows once (until list.aspx exists,
-    ''' Editfile.aspx shows it).</summary>
+    ''' <summary>The list an action returns to, showing the action's message once.</summary>
     Private Shared Function Shown(ByVal b As Browser, ByVal html As String) As String
-        If b.LastUri.AbsolutePath.EndsWith("/list.aspx") AndAlso b.LastResponse.IsSuccessStatusCode Then Return WebUtility.HtmlDecode(html)
-        Return WebUtility.HtmlDecode(b.GetPage("Editfile.aspx"))
+        Assert.EndsWith("/list.aspx", b.LastUri.AbsolutePath)
+        Return WebUtility.HtmlDecode(html)
     End Function
 
     Private Shared Function Act(ByVal b As Browser, ByVal page As String, ParamArray fields() As String) As String

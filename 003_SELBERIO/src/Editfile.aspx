@@ -8,4 +8,5 @@
 <%= Server.HtmlEncode(FileText) %></textarea>
 <input type="submit" value="<%= Session("SK_LANGUAGE").GetText("EDITFILE", "SAVE") %>">
 </form>
+<a href="list.aspx"><%= Session("SK_LANGUAGE").GetText("EDITFILE", "BACK") %></a>
 </body></html>
