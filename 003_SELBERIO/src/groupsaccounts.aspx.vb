@@ -73,7 +73,7 @@ Public Class groupsaccounts
     Sub CheckAdminNamepass(ByVal source As Object, ByVal e As EventArgs)
         'CHECK ADMIN NAM/PASS SEE WHAT ADMIN GIVE US
         Session("SK_ADMIN_PANEL_NAME") = UCase(inputadminname.Value)
-        Session("SK_ADMIN_PANEL_PASSWORD") = UCase(inputadminpass.Value)
+        Session("SK_ADMIN_PANEL_PASSWORD") = If(ADMIN_PASSWORD_FORMAT <> "", System.Web.Security.FormsAuthentication.HashPasswordForStoringInConfigFile(inputadminpass.Value, ADMIN_PASSWORD_FORMAT), UCase(inputadminpass.Value))
 
         Dim thereisadmin = Session("SK_ADMIN_PANEL_NAME") <> ""
         If (thereisadmin And UCase(Session("SK_ADMIN_PANEL_NAME")) = UCase(ADMINNAME)) And (UCase(Session("SK_ADMIN_PANEL_PASSWORD")) = UCase(ADMINPASSWORD)) Then

@@ -89,7 +89,7 @@ Public Class usersaccounts
     Public Sub CheckAdminNamepass(ByVal source As Object, ByVal e As System.EventArgs)
 
         Session("SK_ADMIN_PANEL_NAME") = UCase(inputadminname.Value)
-        Session("SK_ADMIN_PANEL_PASSWORD") = UCase(inputadminpass.Value)
+        Session("SK_ADMIN_PANEL_PASSWORD") = If(ADMIN_PASSWORD_FORMAT <> "", System.Web.Security.FormsAuthentication.HashPasswordForStoringInConfigFile(inputadminpass.Value, ADMIN_PASSWORD_FORMAT), UCase(inputadminpass.Value))
 
         Dim result
         result = Session("SK_ADMIN_PANEL_NAME") <> "" And UCase(Session("SK_ADMIN_PANEL_NAME")) = Ucase(ADMINNAME)

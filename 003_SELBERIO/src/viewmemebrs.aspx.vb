@@ -167,8 +167,8 @@ Public Class viewmemebrs
     Sub CheckAdminNamepass(ByVal source As System.Object, ByVal e As System.EventArgs)
         'Save Name/Password for 20 minutes
         Session("SK_ADMIN_PANEL_NAME") = UCase(inputadminname.Value)
-        ' Both values are stored upper-cased, matching the case-insensitive check below.
-        Session("SK_ADMIN_PANEL_PASSWORD") = UCase(inputadminpass.Value)
+        ' Both values are stored upper-cased (the password hashed when ADMIN_PASSWORD_FORMAT is set), matching the case-insensitive check below.
+        Session("SK_ADMIN_PANEL_PASSWORD") = If(ADMIN_PASSWORD_FORMAT <> "", System.Web.Security.FormsAuthentication.HashPasswordForStoringInConfigFile(inputadminpass.Value, ADMIN_PASSWORD_FORMAT), UCase(inputadminpass.Value))
 
         'Check if Name/Passcombination is correct
         If Session("SK_ADMIN_PANEL_NAME") <> "" And UCase(Session("SK_ADMIN_PANEL_NAME")) = UCase(ADMINNAME) And UCase(Session("SK_ADMIN_PANEL_PASSWORD")) = UCase(ADMINPASSWORD) Then
