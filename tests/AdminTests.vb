@@ -275,6 +275,32 @@ Public Class AdminTests
         Assert.DoesNotContain(">" & name & "<", page)
     End Sub
 
+    <Fact>
+    Public Sub ATimedOutSessionIsLoggedOffAndItsSettingsSaved()
+        Dim config As String = RunDir & "/site/web.config"
+        Dim original As String = File.ReadAllText(config)
+        File.WriteAllText(config, original.Replace("timeout=""20""", "timeout=""1"""))
+        Threading.Thread.Sleep(3000)
+        Try
+            Dim root As String = Nothing
+            Dim name As String = NewUser("out", root)
+            Dim user As New Browser
+            user.LogIn(name, "pw")
+            Submit(user, "Themes.aspx", user.GetPage("Themes.aspx"), "cx2", "1", "btnsave", "Save")
+            Dim log As String = DataDir & "/LOGS/HCLog" & Date.Now.Month & "_" & Date.Now.Day & "_" & Date.Now.Year & ".xml"
+            Dim ended As New Regex("<user>" & name & "</user>\s*<action>LOG OFF</action>")
+            Dim deadline As Date = Date.Now.AddSeconds(150)
+            While Date.Now < deadline AndAlso Not (File.Exists(log) AndAlso ended.IsMatch(File.ReadAllText(log)))
+                Threading.Thread.Sleep(2000)
+            End While
+            Assert.Matches(ended, File.ReadAllText(log))
+            Assert.Contains("rows=""0,*,0""", New Browser().LogIn(name, "pw"))
+        Finally
+            File.WriteAllText(config, original)
+            Threading.Thread.Sleep(3000)
+        End Try
+    End Sub
+
     ''' <summary>Hides the tool bar on Themes.aspx and logs off; main.aspx shows the bar's height.</summary>
     Private Shared Sub HideToolbarAndLogOff(ByVal user As Browser)
         Submit(user, "Themes.aspx", user.GetPage("Themes.aspx"), "cx2", "1", "btnsave", "Save")
