@@ -91,7 +91,7 @@ runtests() {
   # Built and copied under one lock, so that another build can't change the files half-way.
   exec 9>/tmp/selberio-build.lock
   flock 9
-  dotnet build -nologo -v q "$ROOT/tests/SELBERIO.Tests.vbproj" | grep -E "error|rror\(s\)" ; [ "${PIPESTATUS[0]}" = 0 ] || exit 1
+  dotnet build -nologo -v q "$ROOT/tests/SELBERIO.Tests.vbproj" | grep -E ": error |[1-9][0-9]* Error\(s\)" ; [ "${PIPESTATUS[0]}" = 0 ] || exit 1
   (cd "$ROOT/003_SELBERIO/src" && tar cf - --exclude=obj --exclude='*.vb' --exclude='*.VB' --exclude='*.vbproj' .) | tar xf - -C "$RUN/site"
   cp -r "$ROOT/tests/bin/." "$RUN/tests/"
   flock -u 9
