@@ -2,7 +2,7 @@
 # SELBERIO's host and test runner (see README.md).
 #   scripts/site.sh install   install what is missing (Debian packages)
 #   scripts/site.sh build     build the three parts and the stubs into 003_SELBERIO/src/bin
-#   scripts/site.sh start     start nginx + fastcgi-mono-server4 on 127.0.0.1:$PORT (default 8080)
+#   scripts/site.sh start     start Apache + mod-mono-server4 on 127.0.0.1:$PORT (default 8080)
 #   scripts/site.sh stop      stop them
 #   scripts/site.sh test      install, build, start a copy of the site, run all tests, stop it
 #                             (KEEP=1 leaves that copy running; xunit arguments may follow)
@@ -17,8 +17,9 @@ RUN=${RUN:-/tmp/selberio-$PORT}
 install() {
   local missing=""
   command -v mono >/dev/null && [ -e /usr/lib/mono/4.5/System.Web.dll ] || missing="$missing mono-complete"
-  command -v fastcgi-mono-server4 >/dev/null || missing="$missing mono-fastcgi-server4"
-  command -v nginx >/dev/null || missing="$missing nginx-light"
+  command -v apache2 >/dev/null || missing="$missing apache2"
+  [ -e /usr/lib/apache2/modules/mod_mono.so ] || missing="$missing libapache2-mod-mono"
+  command -v mod-mono-server4 >/dev/null || missing="$missing mono-apache-server4"
   if [ -n "$missing" ]; then
     apt-get update -q >/dev/null && DEBIAN_FRONTEND=noninteractive apt-get install -y -q $missing >/dev/null || exit 1
   fi
@@ -31,55 +32,52 @@ build() {
 start() {
   stop 2>/dev/null
   mkdir -p "$RUN"
-  cat > "$RUN/nginx.conf" <<CONF
-user root;
-worker_processes 1;
-pid $RUN/nginx.pid;
-error_log $RUN/nginx-error.log;
-events { worker_connections 256; }
-http {
-  access_log off;
-  client_body_temp_path $RUN/body;
-  fastcgi_temp_path $RUN/fastcgi;
-  proxy_temp_path $RUN/proxy;
-  uwsgi_temp_path $RUN/uwsgi;
-  scgi_temp_path $RUN/scgi;
-  client_max_body_size 0;
-  large_client_header_buffers 4 64k;
-  server {
-    listen 127.0.0.1:$PORT;
-    root $SITE;
-    location = / { return 302 /Default.aspx; }
-    location / {
-      include /etc/nginx/fastcgi_params;
-      fastcgi_param PATH_INFO "";
-      fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;
-      fastcgi_pass unix:$RUN/fcgi.sock;
-      fastcgi_request_buffering off;
-      fastcgi_read_timeout 600;
-      fastcgi_buffer_size 64k;
-      fastcgi_buffers 16 64k;
-    }
-  }
-}
+  cat > "$RUN/apache2.conf" <<CONF
+ServerRoot /etc/apache2
+ServerName 127.0.0.1
+Listen 127.0.0.1:$PORT
+PidFile $RUN/apache2.pid
+DefaultRuntimeDir $RUN
+ErrorLog $RUN/apache2-error.log
+User www-data
+Group www-data
+LoadModule mpm_event_module /usr/lib/apache2/modules/mod_mpm_event.so
+LoadModule authz_core_module /usr/lib/apache2/modules/mod_authz_core.so
+LoadModule alias_module /usr/lib/apache2/modules/mod_alias.so
+LoadModule mono_module /usr/lib/apache2/modules/mod_mono.so
+LimitRequestBody 0
+LimitRequestLine 65536
+LimitRequestFieldSize 65536
+DocumentRoot $SITE
+MonoUnixSocket default $RUN/mono.sock
+MonoRunXSP default False
+MonoApplications default "/:$SITE"
+RedirectMatch 302 ^/\$ /Default.aspx
+<Location />
+  SetHandler mono
+</Location>
 CONF
-  rm -f "$RUN/fcgi.sock"
-  PATH="$ROOT/scripts/vb:$PATH" MONO_IOMAP=all setsid fastcgi-mono-server4 /applications=/:"$SITE" /socket=unix:"$RUN/fcgi.sock" \
-    /logfile="$RUN/fcgi.log" /loglevels=Standard >"$RUN/fcgi.out" 2>&1 &
-  echo $! > "$RUN/fcgi.pid"
-  for _ in $(seq 100); do [ -S "$RUN/fcgi.sock" ] && break; sleep 0.2; done
-  chmod 666 "$RUN/fcgi.sock" 2>/dev/null
-  nginx -p "$RUN" -c "$RUN/nginx.conf" || exit 1
+  # mod-mono-server4 exits when web.config changes: the loop starts it again. Its socket must be
+  # writable for Apache's workers (www-data).
+  PATH="$ROOT/scripts/vb:$PATH" MONO_IOMAP=all setsid bash -c 'while :; do
+      rm -f "$0/mono.sock"
+      mod-mono-server4 --filename "$0/mono.sock" --applications /:"$1" --nonstop >>"$0/mono.log" 2>&1 &
+      for _ in $(seq 100); do [ -S "$0/mono.sock" ] && break; sleep 0.2; done
+      chmod 666 "$0/mono.sock"
+      wait $!
+    done' "$RUN" "$SITE" >/dev/null 2>&1 &
+  echo $! > "$RUN/mono.pid"
+  apache2 -f "$RUN/apache2.conf" -k start || exit 1
   for _ in $(seq 300); do
-    curl -s -o /dev/null "http://127.0.0.1:$PORT/WhitePage.aspx" && break; sleep 0.5
+    curl -sf -o /dev/null "http://127.0.0.1:$PORT/WhitePage.aspx" && break; sleep 0.5
   done
   echo "SELBERIO is at http://127.0.0.1:$PORT/Default.aspx"
 }
 
 stop() {
-  [ -f "$RUN/nginx.pid" ] && kill "$(cat "$RUN/nginx.pid")" 2>/dev/null
-  [ -f "$RUN/fcgi.pid" ] && kill -- -"$(cat "$RUN/fcgi.pid")" 2>/dev/null
-  rm -f "$RUN/nginx.pid" "$RUN/fcgi.pid"
+  [ -f "$RUN/apache2.pid" ] && kill "$(cat "$RUN/apache2.pid")" 2>/dev/null
+  [ -f "$RUN/mono.pid" ] && kill -- -"$(cat "$RUN/mono.pid")" 2>/dev/null
+  rm -f "$RUN/apache2.pid" "$RUN/mono.pid"
 }
 
 # Tests run against a copy of the site whose web.config points TEMP_DIR and DATABASES_DIR into

@@ -145,7 +145,9 @@ Public Module Seed
         Return b
     End Function
 
-    ''' <summary>Sets one appSetting of the started copy's web.config; the site restarts on it.</summary>
+    ''' <summary>Sets one appSetting of the started copy's web.config. mod-mono-server4 exits on it
+    ''' and the start script starts it again: this waits until the new server answers, so that it
+    ''' sees the next change too.</summary>
     Public Sub SetConfig(ByVal key As String, ByVal value As String)
         Dim file As String = RunDir & "/site/web.config"
         Dim doc As New XmlDocument With {.PreserveWhitespace = True}
@@ -153,7 +155,13 @@ Public Module Seed
         Dim node As XmlElement = doc.SelectSingleNode("//appSettings/add[@key='" & key & "']")
         If node.GetAttribute("value") = value Then Return
         node.SetAttribute("value", value)
+        Dim log As String = RunDir & "/mono.log"
+        Dim starts As Integer = Regex.Matches(System.IO.File.ReadAllText(log), "Listening on").Count
         doc.Save(file)
-        Threading.Thread.Sleep(3000)
+        For i As Integer = 1 To 300
+            Threading.Thread.Sleep(200)
+            If Regex.Matches(System.IO.File.ReadAllText(log), "Listening on").Count > starts AndAlso
+               New Browser().Send(New HttpRequestMessage(HttpMethod.Get, "WhitePage.aspx")).IsSuccessStatusCode Then Return
+        Next
     End Sub
 End Module

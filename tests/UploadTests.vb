@@ -129,7 +129,7 @@ Public Class UploadTests
     End Sub
 
     <Fact>
-    Public Sub ProgressWindowWaitsForTheDataAndClosesWhenItIsIn()
+    Public Sub ProgressWindowShowsTheSizesWhileTheFileArrivesAndClosesWhenItIsIn()
         Dim root As String = Nothing
         Dim b As Browser = NewUserBrowser(root)
         Dim progress As String = Nothing
@@ -139,16 +139,18 @@ Public Class UploadTests
         Assert.Contains("<meta http-equiv=refresh content=""1;URL=" & progress & """>", page)
         Assert.Contains("src=""selberio.js""", page)
 
-        Dim data As Byte() = RandomBytes(1000000, 7)
+        Dim data As Byte() = RandomBytes(3000000, 7)
         Dim sending As Task(Of String) = Task.Run(Function() Post(b, action, New StreamContent(New SlowStream(Body({"slow.bin", data})))))
         Dim seen As New List(Of String)
-        While Not sending.Wait(200)
+        While Not sending.Wait(500)
             seen.Add(b.GetPage(progress))
-            Assert.True(seen.Count < 150, "the upload takes too long")
+            Assert.True(seen.Count < 120, "the upload takes too long")
         End While
-        ' This host hands the request on only when its body is in, so until then there is nothing
-        ' to count.
-        Assert.Contains(seen, Function(p) p.Contains("Initializing..."))
+        ' While the file arrives, the bar shows the received and the total size (in KB).
+        Assert.Contains(seen, Function(p)
+                                  Dim m As Match = Regex.Match(p, "drawprogressinfo\([^,]+, '\d+', '\d+', '([\d,]+)', '([\d,]+)'")
+                                  Return m.Success AndAlso CInt(m.Groups(1).Value) > 0 AndAlso CInt(m.Groups(1).Value) < CInt(m.Groups(2).Value)
+                              End Function)
         Assert.Equal(data, File.ReadAllBytes(root & "/slow.bin"))
 
         page = b.GetPage(progress)

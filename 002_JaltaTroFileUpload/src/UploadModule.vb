@@ -591,10 +591,10 @@ Public Class UploadModule
                     ReDim Form_Buffer(bufferSize)
 
                     ' первое считывание - то, что IIS уже прочитал
-                    ReDim Form_Buffer(request.GetPreloadedEntityBody.Length)
                     ' Starts with the bytes IIS has already read; currentPos counts them as
-                    ' received.
+                    ' received. A host that has read nothing yet returns Nothing.
                     Form_Buffer = request.GetPreloadedEntityBody
+                    If Form_Buffer Is Nothing Then Form_Buffer = New Byte() {}
                     buf_size = Form_Buffer.Length
                     currentPos = Form_Buffer.Length
 
@@ -654,9 +654,10 @@ Public Class UploadModule
                             If currentPos + bufferSize > app.Context.Request.ContentLength Then
                                 bufferSize = app.Context.Request.ContentLength - currentPos
                             End If
-                            buf_size = request.ReadEntityBody(Form_Buffer, bufferSize)
-                            ' No more data ends the loop, and whatever was collected is still
-                            ' pushed.
+                            ' Nothing is asked for once all is in (mod_mono fails on a read of 0
+                            ' bytes). No more data ends the loop, and whatever was collected is
+                            ' still pushed.
+                            buf_size = If(bufferSize > 0, request.ReadEntityBody(Form_Buffer, bufferSize), 0)
                             If buf_size = 0 Then Exit Do
                             readNext = True
                             writingfile = False
@@ -921,6 +922,8 @@ Public Class UploadModule
             Catch ex As Exception
                 ' На случай ошибки сохраняем ее в app.Application("error")
                 setError(errorkey, ex)
+                ' What was collected replaces the body here too, since part of it may have been read.
+                If Not decodedFormBuffer Is Nothing Then PushRequestToIIS(request, decodedFormBuffer)
 
                 ' Closes a temp file left open by a failure inside a file part; the file is not
                 ' deleted here.
@@ -963,8 +966,8 @@ Public Class UploadModule
 
         Dim flags As System.Reflection.BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
 
-        ' Walks base types to ISAPIWorkerRequest. Under a host without it in the chain, nothing is
-        ' replaced.
+        ' Walks base types to ISAPIWorkerRequest. Under a host without it in the chain (Mono), the
+        ' text parts become the input stream that Request.Form reads.
         Dim fields As System.Type = request.[GetType]
         While Not fields Is Nothing AndAlso Not (String.Compare(fields.FullName, "System.Web.Hosting.ISAPIWorkerRequest", True) = 0)
             fields = fields.BaseType
@@ -978,6 +981,11 @@ Public Class UploadModule
             fields.GetField("_contentTotalLength", flags).SetValue(request, textParts.Length)
             fields.GetField("_preloadedContent", flags).SetValue(request, textParts)
             fields.GetField("_preloadedContentRead", flags).SetValue(request, True)
+        Else
+            ' Mono's multipart reader calls GetBuffer, so the buffer is left visible.
+            Dim httpRequest As System.Web.HttpRequest = System.Web.HttpContext.Current.Request
+            GetType(System.Web.HttpRequest).GetField("input_stream", flags).SetValue(httpRequest, New System.IO.MemoryStream(textParts, 0, textParts.Length, False, True))
+            GetType(System.Web.HttpRequest).GetField("content_length", flags).SetValue(httpRequest, textParts.Length)
         End If
     End Sub
 
