@@ -158,6 +158,49 @@ Public Class MainWindowTests
     End Sub
 
     <Fact>
+    Public Sub DownloadsAndViewsNamesWithPlusAndPercentFromTheListAndAFindResult()
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root)
+        File.WriteAllText(root & "/C++ notes.txt", "plus")
+        File.WriteAllText(root & "/100%.txt", "percent")
+        Dim list As String = b.GetPage("list.aspx")
+        For Each name As String In {"C++ notes.txt", "100%.txt"}
+            Dim download As String = Regex.Match(list, "<a href=""getfile\.aspx\?file=([^""]*)"">" & Regex.Escape(name) & "</a>").Groups(1).Value
+            Assert.Equal(File.ReadAllBytes(root & "/" & name), Fetch(b, "getfile.aspx?file=" & download))
+            Assert.Contains("href=""getfile.aspx?view=1&file=" & download & """", list)
+            Assert.Equal(File.ReadAllBytes(root & "/" & name), Fetch(b, "getfile.aspx?view=1&file=" & download))
+            ' A find result's link, as selberio.js's afs writes it from its two script strings.
+            Dim hit As Match = Regex.Match(b.Post("findfile.aspx", "pattern", name), "afs\('(.*?)','(.*?)'\);")
+            Dim found As String = Regex.Replace(hit.Groups(1).Value & hit.Groups(2).Value, "\\(.)", "$1")
+            Assert.Equal(File.ReadAllBytes(root & "/" & name), Fetch(b, "getfile.aspx?fullpath=" & Uri.EscapeDataString(Uri.EscapeDataString(found))))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ViewLinksSendThePageAndPictureTypes()
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root)
+        File.WriteAllText(root & "/page.htm", "<p>hi</p>")
+        Write(root & "/pic.jpg", 300)
+        Dim list As String = b.GetPage("list.aspx")
+        For Each view As String() In {({"page.htm", "text/html"}), ({"pic.jpg", "image/jpeg"})}
+            Assert.Contains("href=""getfile.aspx?view=1&file=" & view(0) & """", list)
+            Assert.Equal(File.ReadAllBytes(root & "/" & view(0)), Fetch(b, "getfile.aspx?view=1&file=" & view(0)))
+            Assert.Equal(view(1), b.LastResponse.Content.Headers.ContentType.MediaType)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FtpDownloadPageAnswersWithFtpModeOff()
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root)
+        File.WriteAllText(root & "/a.txt", "a")
+        b.Post("ftpdownload.aspx", "id0", "1", "i0", "a.txt")
+        Assert.True(b.LastResponse.IsSuccessStatusCode)
+        Assert.EndsWith("/ftpdownload.aspx", b.LastUri.AbsolutePath)
+    End Sub
+
+    <Fact>
     Public Sub ListLinksTheDirectAddressWhenTheRootHasOne()
         SetConfig("REPLACE_LOCAL_PATHS", RunDir & "/FILES/")
         SetConfig("WITH_VIRTUAL_PATHS", "/files/")

@@ -92,6 +92,27 @@ Public Class PropertiesTests
     End Sub
 
     <Fact>
+    Public Sub ValuesWithQuotesAndAmpersandsReadBackWholeAndSurviveASetOfAnother()
+        Const Value As String = "A 5"" floppy & co's"
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root, properties:=AllFull)
+        File.WriteAllText(root & "/doc.txt", "text")
+        b.GetPage("list.aspx")
+        SetProps(b, "doc.txt", "inp_Description", Value, "inp_Notes", Value)
+        Dim page As String = b.GetPage(PageOf("doc.txt"))
+        Dim notes As String = WebUtility.HtmlDecode(Regex.Match(page, "name=""inp_Notes""[^>]*>([^<]*)</textarea>").Groups(1).Value)
+        Assert.Equal({Value, Value}, {Input(page, "inp_Description"), notes})
+        Assert.Contains(">" & WebUtility.HtmlEncode(Value) & "</td>", b.GetPage("list.aspx"))
+
+        ' The browser posts the values back as the page shows them.
+        b.PostBack(PageOf("doc.txt"), page, "SetButton", " Set properties ", "inp_Description", Input(page, "inp_Description"),
+                   "inp_Notes", notes, "inp_Priority", "High")
+        page = b.GetPage(PageOf("doc.txt"))
+        Assert.Equal(Value, Input(page, "inp_Description"))
+        Assert.Contains("name=""inp_Priority""  checked ", page)
+    End Sub
+
+    <Fact>
     Public Sub TooLongOrWrongFormatValuesAreRefusedAndTheOldOnesStay()
         Dim root As String = Nothing
         Dim b As Browser = NewUserBrowser(root, properties:=AllFull)

@@ -118,6 +118,18 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub UploadOntoAnExistingNameKeepsTheOldFileAndLeavesNoTempFile()
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root)
+        File.WriteAllText(root & "/ok.txt", "old")
+        Dim before() As String = TempFiles()
+        Dim list As String = Send(b, UploadForm(b), "ok.txt", Ascii("new"))
+        Assert.Equal("old", File.ReadAllText(root & "/ok.txt"))
+        Assert.Contains("Can't save 'ok.txt'.", list)
+        Assert.Equal(before, TempFiles())
+    End Sub
+
+    <Fact>
     Public Sub FolderWithoutUploadRightStoresNothing()
         Dim root As String = Nothing
         Dim b As Browser = NewUserBrowser(root, upload:="NO")

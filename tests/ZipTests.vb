@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
+Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>Zip archives: create, select, add to, extract, view and take entries out. The forms are
@@ -102,6 +103,18 @@ Public Class ZipTests
         Dim reached As String = b.Post("addtozip.aspx", "id0", "1", "i0", "small.txt", "id1", "1", "i1", "big.txt")
         Assert.Equal({"first.txt", "small.txt"}, Entries(root & "/q.zip"))
         Assert.Contains("Can't add to the archive: the quota would be passed.", Said(b, reached))
+    End Sub
+
+    <Fact>
+    Public Sub ZipTickedIntoANewArchiveOverTheQuotaWritesNothing()
+        Dim root As String = Nothing
+        Dim b As Browser = UserIn(root, quota:="1KB")
+        ' A new archive (194 bytes counted) would pass 1 KB; the ticked file alone would not.
+        File.WriteAllText(root & "/big.txt", New String("b"c, 850))
+        File.WriteAllText(root & "/small.txt", "small")
+        Dim reached As String = b.Post("addtozip.aspx?createnewzip=1", "zipname", "new.zip", "id0", "1", "i0", "small.txt")
+        Assert.False(File.Exists(root & "/new.zip"))
+        Assert.Single(Regex.Matches(Said(b, reached), "Can't create the archive: the quota would be passed."))
     End Sub
 
     <Fact>

@@ -78,9 +78,9 @@ Public Class AddProperties
                         End If
                         Select Case d.Type.ToUpper
                             Case "STRING"
-                                output.Text += "<BR><input class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ type=""text"" value=""" + value + """ size=""50"" " + MaxLength + ">"
+                                output.Text += "<BR><input class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(value) + """ size=""50"" " + MaxLength + ">"
                             Case "MULTILINESTRING"
-                                output.Text += "<BR><textarea class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ " + MaxLength + " cols=""38"" rows=""3"">" + value + "</textarea>"
+                                output.Text += "<BR><textarea class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ " + MaxLength + " cols=""38"" rows=""3"">" + Server.HtmlEncode(value) + "</textarea>"
                             Case "CHECKBOX"
                                 Dim c As String = CStr(IIf(StrToBln(value), " checked ", ""))
                                 output.Text += "<input class=""XPinputNoBorders"" " + c + " name=""inp_" + d.Name + """ type=""checkbox"" value=""1"">"
@@ -120,7 +120,7 @@ Public Class AddProperties
                                         def_value = v
                                     End If
                                 Next
-                                output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(BufferSize) + """ id=""inp_" + d.Name + """ name=""inp_" + d.Name + """ type=""text"" value=""" + def_value + """ size=""50"" " + MaxLength + ">"
+                                output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(BufferSize) + """ id=""inp_" + d.Name + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(def_value) + """ size=""50"" " + MaxLength + ">"
                                 Dim ind As Integer = 0
                                 output.Text += "<BR><select class=""XPinput"" style=""width:" + CStr(BufferSize) + """  onchange=""ComboChange('" + d.Name + "');return true;"" id=""inp_" + d.Name + "lst"" name=""inp_" + d.Name + "lst"">"
                                 For Each v As String In d.Items

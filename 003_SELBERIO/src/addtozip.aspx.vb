@@ -74,6 +74,8 @@ Public Class addtozip
                     ' Runs createnewzip.aspx within this request. The new archive is then named
                     ' from the posted zipname in the current folder.
                     Server.Execute("createnewzip.aspx?dontsavefilename=true&dontredirect=true")
+                    ' A Redirect there (an error) ends this request too on IIS, but only that page on Mono.
+                    If Response.IsRequestBeingRedirected Then Response.End()
                     ZipName = Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & DeleteDangerouseRoots(Request.Form("zipname"))
                 End If
 

@@ -47,6 +47,7 @@ Public Class netupload
                     Catch ex As Exception
                         Session("SK_ERROR_MESSAGE") &= SmallErrorHTML & String.Format(Text.GetText("CANT_SAVE"), Name) & _
                             Text.GetText("COMMON", "ERROR_DESCRIPTION") & ex.Message
+                        UpFile.Delete()
                     End Try
                 Else
                     UpFile.Delete()
