@@ -155,12 +155,12 @@ Public Module Seed
         Dim node As XmlElement = doc.SelectSingleNode("//appSettings/add[@key='" & key & "']")
         If node.GetAttribute("value") = value Then Return
         node.SetAttribute("value", value)
-        Dim log As String = RunDir & "/mono.log"
-        Dim starts As Integer = Regex.Matches(System.IO.File.ReadAllText(log), "Listening on").Count
+        Dim starts As Func(Of Integer) = Function() Regex.Matches(System.IO.File.ReadAllText(RunDir & "/mono.log"), "Listening on").Count
+        Dim before As Integer = starts()
         doc.Save(file)
         For i As Integer = 1 To 300
             Threading.Thread.Sleep(200)
-            If Regex.Matches(System.IO.File.ReadAllText(log), "Listening on").Count > starts AndAlso
+            If starts() > before AndAlso
                New Browser().Send(New HttpRequestMessage(HttpMethod.Get, "WhitePage.aspx")).IsSuccessStatusCode Then Return
         Next
     End Sub
