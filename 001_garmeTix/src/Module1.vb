@@ -16,13 +16,13 @@ Module Module1
     ''' </summary>
     Private LOGON32_LOGON_NETWORK_CLEARTEXT As Integer = 8
     ''' <summary>
-    ''' mWIC and LogOnUsed are module-level, so every caller in the process shares one impersonation
-    ''' state.
+    ''' mWIC and LogOnUsed are kept per thread, as impersonation is, so each caller's LogOff undoes
+    ''' only the context its own LogOn started.
     ''' </summary>
-    Public mWIC As WindowsImpersonationContext
+    <ThreadStatic> Public mWIC As WindowsImpersonationContext
 
     'Variable which is used in LogOff function
-    Public LogOnUsed As Boolean
+    <ThreadStatic> Public LogOnUsed As Boolean
     'Getting the last error code
     <DllImport("Kernel32.dll")> _
   Function GetLastError() As Integer
@@ -95,10 +95,11 @@ Module Module1
 
 
         LogOnUsed = False
+        mWIC = Nothing
 
         ' The setting is upper-cased first, so "garmetix_user" also turns on the service account
         ' logon.
-        GET_AD_INFO_TYPE = ConfigurationSettings.AppSettings("GET_AD_INFO_TYPE").ToUpper
+        GET_AD_INFO_TYPE = UCase(ConfigurationSettings.AppSettings("GET_AD_INFO_TYPE"))
         If GET_AD_INFO_TYPE <> "GARMETIX_USER" Then
             Exit Sub
         End If
@@ -125,17 +126,19 @@ Module Module1
             token = IntPtr.Zero
             tokenDuplicate = IntPtr.Zero
 
-            err = LogonUserA(GARMETIX_COMPUTER_NAME, _
+            Try
+                err = LogonUserA(GARMETIX_COMPUTER_NAME, _
           GARMETIX_DOMAIN_NAME, _
           GARMETIX_USER_PASSWORD, _
           LOGON32_LOGON_NETWORK_CLEARTEXT, _
           LOGON32_PROVIDER_DEFAULT, _
           token)
 
-            ' Read straight after LogonUserA so no later call overwrites the error code.
-            val = GetLastError()
-
-            Try
+                ' Read straight after LogonUserA so no later call overwrites the error code.
+                val = GetLastError()
+                If Not err Then
+                    RetError = "Can't log on GARMETIX_USER_NAME account, error code " & val & ". See Readme.htm, troubleshooting section. Or contact with developer, developer@support.example"
+                End If
                 ' Level 2 is SecurityImpersonation. If the logon failed, token is zero, this
                 ' returns 0 and no impersonation starts.
                 If (DuplicateToken(token, 2, tokenDuplicate) <> 0) Then
@@ -196,10 +199,10 @@ Module Module1
         'RetError - error message if it will be
         Dim Entry As DirectoryEntry
         'If it is all users
-        Dim Members() As Object
+        Dim Members() As Object = {}
         'If it is groups of one especific user
         Dim Member As DirectoryEntry
-        Dim Groups() As Object
+        Dim Groups() As Object = {}
 
         Dim Group As Object
 
@@ -241,15 +244,15 @@ Module Module1
                     Entry.Children.SchemaFilter.Add("group")
                     For Each Member In Entry.Children
                         ' The array grows by one slot per child. With no children it stays
-                        ' Nothing, so the caller gets Nothing rather than an empty array.
+                        ' empty, so the caller gets an empty array.
                         ReDim Preserve Groups(Count)
                         Groups(Count) = Member.Name
                         Count = Count + 1
+                        Member.Close()
+                        Member.Dispose()
                     Next
                     Entry.Close()
-                    Member.Close()
                     Entry.Dispose()
-                    Member.Dispose()
                     LogOff()
                     ADGetInfo = Groups
                     Exit Function
@@ -262,11 +265,11 @@ Module Module1
                         ReDim Preserve Members(Count)
                         Members(Count) = Member.Name
                         Count = Count + 1
+                        Member.Close()
+                        Member.Dispose()
                     Next
                     Entry.Close()
-                    Member.Close()
                     Entry.Dispose()
-                    Member.Dispose()
                     LogOff()
                     ADGetInfo = Members
                     Exit Function
@@ -290,8 +293,9 @@ Module Module1
                     Exit Function
             End Select
         Catch ex As Exception
+            If Not Entry Is Nothing Then Entry.Dispose()
             LogOff()
-            RetError = "Error in garmeTix module, ADGetInfo function: " + ex.Message + ". See Readme.htm, Troubleshooting section or contact with developer, developer@support.example"
+            RetError = RetError + "Error in garmeTix module, ADGetInfo function: " + ex.Message + ". See Readme.htm, Troubleshooting section or contact with developer, developer@support.example"
         End Try
         LogOff()
         Return Nothing
@@ -310,6 +314,7 @@ Module Module1
 
         LogOn(RetError)
         Dim Entry As DirectoryEntry
+        Dim NewVDir As DirectoryEntry
         Try
             Dim VDirName2 As Object
             ' Only the new folder name is stripped; Path is an ADSI path whose slashes are
@@ -330,7 +335,6 @@ Module Module1
                     Entry.Close()
                     Entry.Dispose()
                 Case ADSIOperationType.ADD_VIRTUAL_DIR
-                    Dim NewVDir As DirectoryEntry
                     Entry = New DirectoryEntry(Path)
                     Entry.RefreshCache()
                     ' IIsFtpVirtualDir is the IIS metabase class for an FTP virtual folder.
@@ -352,6 +356,8 @@ Module Module1
                     LogOff()
             End Select
         Catch ex As Exception
+            If Not NewVDir Is Nothing Then NewVDir.Dispose()
+            If Not Entry Is Nothing Then Entry.Dispose()
             LogOff()
 
             ' For ENTRY_EXIST any exception means "not found": the result is False and RetError is
@@ -360,7 +366,7 @@ Module Module1
                 FTPOperation = False
                 Exit Function
             End If
-            RetError = "Error in garmeTix module: " + ex.Message + ". See Readme.htm, Troubleshooting section or contact with developer, developer@support.example"
+            RetError = RetError + "Error in garmeTix module: " + ex.Message + ". See Readme.htm, Troubleshooting section or contact with developer, developer@support.example"
 
         End Try
         LogOff()
@@ -431,6 +437,8 @@ Module Module1
             NewVDir.Dispose()
 
         Catch ex As Exception
+            If Not NewVDir Is Nothing Then NewVDir.Dispose()
+            If Not Entry Is Nothing Then Entry.Dispose()
             LogOff()
             ' Appended, so a message already set by LogOn is kept ahead of this one.
             RetError = RetError + "Error in garmeTix module, FTPDownload function: " + ex.Message + ". See Readme.htm, Troubleshooting section or contact with developer, developer@support.example"
