@@ -191,6 +191,21 @@ Public Class UploadTests
     End Sub
 
     <Fact>
+    Public Sub NextHeaderCutOffByAStepWhileThePieceWaitsIsReadOn()
+        ' Sent in pieces of 32,768 bytes, the third piece goes through the module in steps of 1,000
+        ' bytes; the second part's header runs over the first of them (ending at 66,536).
+        Dim root As String = Nothing
+        Dim b As Browser = NewUserBrowser(root)
+        Dim first As Byte() = RandomBytes(66536 - 60 - 2 - PartHeader(0, "first.bin").Length, 11)
+        Dim second As Byte() = RandomBytes(20000, 12)
+        Dim action As String = UploadForm(b)
+        Dim sending As Task(Of String) = Task.Run(Function() Post(b, action, New StreamContent(New SlowStream(Body({"first.bin", first, "second.bin", second})))))
+        Assert.True(sending.Wait(TimeSpan.FromSeconds(60)), "the upload never ended")
+        Assert.Equal(first, File.ReadAllBytes(root & "/first.bin"))
+        Assert.Equal(second, File.ReadAllBytes(root & "/second.bin"))
+    End Sub
+
+    <Fact>
     Public Sub ErrorOfTheModuleIsReported()
         Dim root As String = Nothing
         Dim b As Browser = NewUserBrowser(root)

@@ -227,7 +227,7 @@ Public Class UploadModule
         If I > 0 Then
             I = Boundary.IndexOf(",")
             If I <> -1 Then
-                Boundary = Left(Boundary, I - 1)
+                Boundary = Left(Boundary, I)
             End If
         End If
         Return Boundary
@@ -504,8 +504,8 @@ Public Class UploadModule
         Dim secondsleftkey As String
         Dim bytespersecondkey As String
 
-        Dim startTime As TimeSpan
-        Dim secondsBegin As TimeSpan
+        Dim startTime As Date
+        Dim secondsBegin As Date
         Dim elapsed As TimeSpan
         Dim sec As Double
         Dim bytesDone As Object
@@ -626,7 +626,7 @@ Public Class UploadModule
                     header = New PartHeader
                     parsingheader = False
 
-                    startTime = Date.Now.TimeOfDay ' время начала обработки порции данных
+                    startTime = Date.Now ' время начала обработки порции данных
                     secondsBegin = startTime
                     bytesDone = 0
                     SetCurrentSize(currentsizekey, currentPos)
@@ -668,7 +668,7 @@ Public Class UploadModule
                             SetCurrentSize(currentsizekey, currentPos)
 
                             ' подсчитываем секунды
-                            elapsed = Date.Now.TimeOfDay.Subtract(secondsBegin)
+                            elapsed = Date.Now.Subtract(secondsBegin)
                             setSecondsDone(SecondsDoneKey, elapsed.TotalSeconds)
                             ' Example: 2,500,000 bytes in 1250 ms gives 2000 bytes/ms, or
                             ' 2,000,000 B/s. With 6,000,000 bytes left, that is 3 seconds.
@@ -678,7 +678,7 @@ Public Class UploadModule
 
                                 setSecondsLeft(secondsleftkey, (app.Context.Request.ContentLength - currentPos) / (sec * 1000))
 
-                                secondsBegin = Date.Now.TimeOfDay
+                                secondsBegin = Date.Now
                                 bytesDone = 0
                             End If
 
@@ -915,7 +915,11 @@ Public Class UploadModule
 
                     Loop
 
+                    ' Closes a temp file left open when the body ends before the closing delimiter.
+                    If Not writer Is Nothing Then writer.Close()
+                    If Not stream Is Nothing Then stream.Close()
                     ' Закрываем поток
+                    ReDim Preserve decodedFormBuffer(decodedBufferLen - 1)
                     PushRequestToIIS(request, decodedFormBuffer)
                 End If
 
@@ -923,7 +927,7 @@ Public Class UploadModule
                 ' На случай ошибки сохраняем ее в app.Application("error")
                 setError(errorkey, ex)
                 ' What was collected replaces the body here too, since part of it may have been read.
-                If Not decodedFormBuffer Is Nothing Then PushRequestToIIS(request, decodedFormBuffer)
+                If Not decodedFormBuffer Is Nothing Then ReDim Preserve decodedFormBuffer(decodedBufferLen - 1) : PushRequestToIIS(request, decodedFormBuffer)
 
                 ' Closes a temp file left open by a failure inside a file part; the file is not
                 ' deleted here.
