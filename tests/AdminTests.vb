@@ -174,12 +174,15 @@ Public Class AdminTests
         Assert.Contains("<td>" & member & "</td>", page)
         Assert.Contains(groupRoot, New Browser().GetPage("Default.aspx?ShowFolders=1&User=" & member))
 
+        Click(New Browser, V, page, "<td>" & member & "</td>", "Remove")
+        Assert.Contains("|" & UserId(member) & "|", Row("UsersAndGroupsST.xml", "//group[name='" & group & "r']/users").InnerText)
         page = Click(b, V, page, "<td>" & member & "</td>", "Remove")
         Assert.Contains("User '" & member & "' was removed success!", page)
         Assert.DoesNotContain(groupRoot, New Browser().GetPage("Default.aspx?ShowFolders=1&User=" & member))
 
         Click(b, G, b.GetPage(G), ">" & group & "r<", "Delete")
         Assert.Null(Row("UsersAndGroupsST.xml", "//group[name='" & group & "r']"))
+        Assert.Contains(">" & member & "</option>", b.GetPage(V))
     End Sub
 
     <Fact>
@@ -198,7 +201,7 @@ Public Class AdminTests
         page = Submit(b, M, page, "lstProperties", "Notes", "chkPropertyCanRead", "on", "btnAddProperty", "Add")
         Assert.Contains("Notes:READ+*", page)
         page = Submit(b, M, page, "__EVENTTARGET", "inputQuota", "inputQuota", "MB")
-        Dim folder1() As String = {"NameList", name, "inputQuota", "MB", "inputLocation", root1, "inputfolderName", "\A", "inputDescription", "first", "Button3", "Add"}
+        Dim folder1() As String = {"NameList", name, "inputQuota", "MB", "inputLocation", root1, "inputfolderName", "\A", "inputDescription", "Bob's", "Button3", "Add"}
         Assert.Contains("must be numeric value!", Submit(b, M, page, folder1.Concat({"inputQuotaInteger", "x"}).ToArray()))
         Assert.Contains("must be integer value!", Submit(b, M, page, folder1.Concat({"inputQuotaInteger", "1.5"}).ToArray()))
         page = Submit(b, M, page, folder1.Concat({"inputQuotaInteger", "5"}).ToArray())
@@ -215,6 +218,7 @@ Public Class AdminTests
         Assert.Equal("User", saved("type").InnerText)
         Assert.Equal(root1 & "|" & root2, saved("folderlocation").InnerText)
         Assert.Equal("\A|\B", saved("foldername").InnerText)
+        Assert.Equal("Bob's|second", saved("description").InnerText)
         Assert.Equal("5MB|NO", saved("quota").InnerText)
         Assert.Equal("YES|NO", saved("modify").InnerText)
         Assert.Equal("YES|NO", saved("upload").InnerText)
@@ -235,9 +239,9 @@ Public Class AdminTests
 
         Dim cell As String = "<td>" & name & "</td>"
         page = Click(b, M, PageWith(b, M, b.GetPage(M), cell), cell, "Edit")
-        page = Click(b, M, page, cell, "Update", Field(page, "txtdescription"), "one|two", Field(page, "txtquota"), "1MB|NO")
+        page = Click(b, M, page, cell, "Update", Field(page, "txtdescription"), "o'ne|two", Field(page, "txtquota"), "1MB|NO")
         saved = Row("FoldersST.xml", "//user[name='" & name & "']")
-        Assert.Equal("one|two", saved("description").InnerText)
+        Assert.Equal("o'ne|two", saved("description").InnerText)
         Assert.Equal("1MB|NO", saved("quota").InnerText)
         Assert.Equal("YES|NO", saved("modify").InnerText)
         Click(b, M, page, cell, "Delete")
@@ -310,7 +314,7 @@ Public Class AdminTests
     <Fact>
     Public Sub SettingsSavedAtSessionEndAreReadAtTheNextLogInByNameOrByAddress()
         Dim root As String = Nothing
-        Dim name As String = NewUser("set", root)
+        Dim name As String = NewUser("o'set", root)
         Dim user As New Browser
         Assert.Contains("rows=""60,*,0""", user.LogIn(name, "pw"))
         HideToolbarAndLogOff(user)

@@ -150,7 +150,7 @@ Public Class FileOperationTests
         Put(a, "d/x.txt", "two")
         ' A copy earlier in the session leaves its item in the buffer; the cut replaces it.
         b.Post("copy.aspx", "id0", "1", "i0", "copied.txt")
-        Assert.Contains("File or folder '..' not found.", Act(b, "cut.aspx", "id0", "1", "i0", "a.txt", "id1", "1", "i1", "d", "id2", "1", "i2", ".."))
+        Assert.Contains("File or folder 'nope' not found.", Act(b, "cut.aspx", "id0", "1", "i0", "a.txt", "id1", "1", "i1", "d", "id2", "1", "i2", "nope"))
         b.GetPage("Default.aspx?goto=1")
         Paste(b)
         Assert.Equal("one", File.ReadAllText(c & "/a.txt"))
@@ -207,7 +207,7 @@ Public Class FileOperationTests
         Assert.Equal("", TextArea(b.GetPage("Editfile.aspx?file=new.txt")))
         b.Post("savefile.aspx", "file", "new.txt", "textfield", "hi Ж")
         Assert.Equal(Encoding.GetEncoding(1251).GetBytes("hi Ж"), File.ReadAllBytes(root & "/new.txt"))
-        Assert.Contains("File 'gone.txt' not found.", WebUtility.HtmlDecode(b.Post("savefile.aspx", "file", "gone.txt", "textfield", "x")))
+        Assert.Contains("File 'Q&amp;A.txt' not found.", b.Post("savefile.aspx", "file", "Q&A.txt", "textfield", "x"))
 
         b = NewUserBrowser(root, quota:="100BY")
         Put(root, "q.txt", "small")

@@ -172,7 +172,7 @@ Public Class MainWindowTests
             ' A find result's link, as selberio.js's afs writes it from its two script strings.
             Dim hit As Match = Regex.Match(b.Post("findfile.aspx", "pattern", name), "afs\('(.*?)','(.*?)'\);")
             Dim found As String = Regex.Replace(hit.Groups(1).Value & hit.Groups(2).Value, "\\(.)", "$1")
-            Assert.Equal(File.ReadAllBytes(root & "/" & name), Fetch(b, "getfile.aspx?fullpath=" & Uri.EscapeDataString(Uri.EscapeDataString(found))))
+            Assert.Equal(File.ReadAllBytes(root & "/" & name), Fetch(b, "getfile.aspx?fullpath=" & Uri.EscapeDataString(found)))
         Next
     End Sub
 
@@ -267,6 +267,16 @@ Public Class MainWindowTests
         Assert.False(File.GetAttributes(root & "/SUB/x.txt").HasFlag(FileAttributes.ReadOnly))
 
         Assert.Contains("File or folder 'nope' not found.", b.GetPage("onefileprop.aspx?fileorfolder=nope"))
+        Assert.DoesNotContain("<td>FILES</td>", b.GetPage("onefileprop.aspx?fileorfolder=.."))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnsAndPropertyAccessesAreFoundByNameWithoutCase()
+        Dim columns As New ArrayList From {New SELBERIO.Main.ShowColumn("Size"), New SELBERIO.Main.ShowColumn("Notes")}
+        Assert.Equal(1, columns.IndexOf(New SELBERIO.Main.ShowColumn("NOTES")))
+        Assert.True(New SELBERIO.Main.ShowColumn("Size").Equals("size"))
+        Dim access As New ArrayList From {New SELBERIO.Main.PropertyAccess("Description"), New SELBERIO.Main.PropertyAccess("Notes")}
+        Assert.Equal(1, access.IndexOf(New SELBERIO.Main.PropertyAccess("notes")))
     End Sub
 
     <Fact>

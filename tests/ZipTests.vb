@@ -67,6 +67,10 @@ Public Class ZipTests
         b.Post("addtozip.aspx", "id0", "1", "i0", "a.txt")
         Assert.Equal({"first.txt", "a.txt"}, Entries(root & "/one.zip"))
         Assert.Equal({"first.txt", "b.txt"}, Entries(root & "/two.zip"))
+        File.WriteAllText(root & "/first.txt", "mine")
+        b.Post("createnewzip.aspx", "zipname", "three.zip")
+        Assert.Equal({"first.txt"}, Entries(root & "/three.zip"))
+        Assert.Equal("mine", File.ReadAllText(root & "/first.txt"))
     End Sub
 
     <Fact>

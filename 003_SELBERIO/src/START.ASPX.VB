@@ -103,20 +103,24 @@ Public Class StartPage
         Dim FoundAllAccessableFolders As Boolean 'found all accessable folders
         Dim Folders() As folder
         Dim originalPath As String
-        For ii As Integer = 0 To Sessions.Count - 1
-            If String.Compare(Sessions(ii).SessionID, MyBase.Session.SessionID, True) = 0 Then
-                Sessions(ii).User = UserName
-            End If
-        Next
-        If (MAX_SESSIONS_COUNT_FOR_SINGLE_USERNAME <> 0) Then
-            Dim SessionCount As Integer = 0
+        SyncLock Sessions
             For ii As Integer = 0 To Sessions.Count - 1
-                If String.Compare(Sessions(ii).User, UserName, True) = 0 Then
-                    If String.Compare(Sessions(ii).SessionID, MyBase.Session.SessionID, True) <> 0 Then
-                        SessionCount += 1
-                    End If
+                If String.Compare(Sessions(ii).SessionID, MyBase.Session.SessionID, True) = 0 Then
+                    Sessions(ii).User = UserName
                 End If
             Next
+        End SyncLock
+        If (MAX_SESSIONS_COUNT_FOR_SINGLE_USERNAME <> 0) Then
+            Dim SessionCount As Integer = 0
+            SyncLock Sessions
+                For ii As Integer = 0 To Sessions.Count - 1
+                    If String.Compare(Sessions(ii).User, UserName, True) = 0 Then
+                        If String.Compare(Sessions(ii).SessionID, MyBase.Session.SessionID, True) <> 0 Then
+                            SessionCount += 1
+                        End If
+                    End If
+                Next
+            End SyncLock
             If SessionCount >= MAX_SESSIONS_COUNT_FOR_SINGLE_USERNAME Then
                 lbl1.Text = "User " & UserName & " already has " & SessionCount & " open sessions. Please wait up to " & Session.Timeout & " minutes before server will close sessions automaticaly. "
                 lbl1.Text &= "In future always click LogOff button to close your session."

@@ -188,6 +188,7 @@ Public Class AddProperties
     End Function
 
     Private Sub SetButton_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles SetButton.Click
+        If Not (Session("SK_CURRENT_FOLDER").CanReadProperties And Session("SK_CURRENT_FOLDER").CanAddProperties) Then Exit Sub
         Dim u As New System.Text.UTF8Encoding
         Dim sf As FileStream
         Dim Streams As NTFS.FileStreams = New NTFS.FileStreams(Session("SK_PROPERTIES_FILE_NAME"))

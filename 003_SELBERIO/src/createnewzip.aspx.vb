@@ -61,8 +61,12 @@ Public Class createnewzip
       ' 1000 gives 1094 and is refused.
       If Session("SK_CURRENT_FOLDER").Quota = 0 Or (Session("SK_CURRENT_FOLDER").Quota <> 0 And Quota + 194 < Session("SK_CURRENT_FOLDER").Quota) Then
          sZipName = Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & Main.DeleteDangerouseRoots(Request.Form("zipname"))
+         ' The archive's first entry is written in a folder of this session's under TEMPDIR, so
+         ' that a user's own first.txt in the current folder is left alone.
+         Dim ScratchDir As String = Main.TEMPDIR & Session.SessionID
          Try
-            fs = New FileStream(Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & "first.txt", FileMode.OpenOrCreate, FileAccess.ReadWrite)
+            Main.GoodCreateDirectory(ScratchDir, 0)
+            fs = New FileStream(ScratchDir & "\first.txt", FileMode.Create, FileAccess.ReadWrite)
             fs.Position = 0
             info = Encoding.ASCII.GetBytes(Main.reklama)
             fs.Write(info, 0, info.Length)
@@ -79,7 +83,7 @@ Public Class createnewzip
          zip.ZIPFile = sZipName
          ' Quoted so a path with spaces stays one item; first.txt becomes the archive's only
          ' entry.
-         zip.ItemList = """" & Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & "first.txt"""
+         zip.ItemList = """" & ScratchDir & "\first.txt"""
          zip.RecurseFlag = False
          zip.CompressionFactor = Main.ZIPCOMPRESSIONFACTOR
          zip.NoDirectoryEntriesFlag = True
@@ -88,11 +92,11 @@ Public Class createnewzip
          zip.ActionDZ = dzlib.CDZIPLib.CDZipNET.DZACTION.DZACTION_ADD
          Session("SK_ERROR_MESSAGE") = Main.ZipErrorMessage(CInt(zip.ErrorCode))
          If Session("SK_ERROR_MESSAGE") = "" AndAlso Request.QueryString("dontsavefilename") = "" Then Session("SK_ZIP_NAME") = sZipName
-         ' The temporary file is removed whatever the zip result; a failed delete is ignored so it
+         ' The temporary folder is removed whatever the zip result; a failed delete is ignored so it
          ' cannot replace the zip error.
-         If File.Exists(Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & "first.txt") Then
+         If Directory.Exists(ScratchDir) Then
             Try
-               File.Delete(Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & "first.txt")
+               Directory.Delete(ScratchDir, True)
             Catch exp As Exception
             End Try
          End If

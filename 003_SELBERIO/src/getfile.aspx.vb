@@ -28,7 +28,7 @@ Public Class getfile
 #End Region
 
     Private Function GetMIMEType(ByVal inpExt As String) As String
-        Dim IE_Client As Boolean = (Request.ServerVariables("HTTP_USER_AGENT").ToUpper().IndexOf("MSIE") <> -1)
+        Dim IE_Client As Boolean = ((Request.ServerVariables("HTTP_USER_AGENT") & "").ToUpper().IndexOf("MSIE") <> -1)
         ' Internet Explorer gets octet-stream unless viewing; every other client gets the type
         ' listed for the extension. With no matching entry the function returns Nothing.
         If (Not IE_Client) Or (Request.QueryString("view") <> "") Then
@@ -95,7 +95,7 @@ Public Class getfile
         Dim ChSize = 1024000
 
         If Request.QueryString("fullpath") <> "" Then
-            Dim tmppath As String = DeleteDangerouseRoots(Server.UrlDecode(Request.QueryString("fullpath")))
+            Dim tmppath As String = DeleteDangerouseRoots(Request.QueryString("fullpath"))
             ' The session root name is swapped for the real root. With name "Files" and root
             ' "D:\store", "Files\a\b.txt" becomes "D:\store\a\b.txt". A shorter path leaves Path
             ' empty and nothing is sent.
@@ -106,7 +106,7 @@ Public Class getfile
                 Path = Session("SK_ROOT") & tmppath
             End If
         Else
-            Path = DeleteDangerouseRoots(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & Server.UrlDecode(Request.QueryString("file")))
+            Path = DeleteDangerouseRoots(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & Request.QueryString("file"))
         End If
 
 
@@ -128,8 +128,8 @@ Public Class getfile
                 Response.AddHeader("Content-Length", CStr(DataLengrh))
                 If Request.QueryString("view") = "" Then
                     Dim filename As String
-                    Dim IE_Client As Boolean = (Request.ServerVariables("HTTP_USER_AGENT").ToUpper().IndexOf("MSIE") <> -1)
-                    Dim OPERA_Client As Boolean = (Request.ServerVariables("HTTP_USER_AGENT").ToUpper().IndexOf("OPERA") <> -1)
+                    Dim IE_Client As Boolean = ((Request.ServerVariables("HTTP_USER_AGENT") & "").ToUpper().IndexOf("MSIE") <> -1)
+                    Dim OPERA_Client As Boolean = ((Request.ServerVariables("HTTP_USER_AGENT") & "").ToUpper().IndexOf("OPERA") <> -1)
                     ' Opera's agent string can also contain MSIE. UrlEncode turns spaces into "+",
                     ' so they are put back as spaces.
                     If (IE_Client And Not OPERA_Client) Then

@@ -112,7 +112,7 @@ Public Class [Global]
             Throw New System.SystemException("Error in web.config file. TEMP_DIR and DATABASES_DIR are equal. You need to use different folders.")
         End If
 
-        If UBound(Split(Main.REPLACELOCALPATHS, "|"), 1) <> UBound(Split(Main.REPLACELOCALPATHS, "|"), 1) Then
+        If UBound(Split(Main.REPLACELOCALPATHS, "|"), 1) <> UBound(Split(Main.WITHVIRTUALPATHS, "|"), 1) Then
             Throw New System.SystemException("Error in web.config file. Size of REPLACELOCALPATHS list not equal to the WITHVIRTUALPATHS list")
         End If
 
@@ -402,18 +402,21 @@ Public Class [Global]
         aSession.Time = Now
         ' The new session is registered before the count, so it is included in it. Its User
         ' starts out equal to its SessionID.
-        Main.Sessions.Add(aSession)
-        ' The count is rebuilt from scratch on each new session. Sessions sharing the same
-        ' User value are counted once, using the "|"-delimited susers string as a set.
-        Main.ACTIVESESSIONS = 0
+        ' The list is shared by all requests' threads, so it is changed and read under its lock.
+        SyncLock Main.Sessions
+            Main.Sessions.Add(aSession)
+            ' The count is rebuilt from scratch on each new session. Sessions sharing the same
+            ' User value are counted once, using the "|"-delimited susers string as a set.
+            Main.ACTIVESESSIONS = 0
 
-        Dim susers As String = "|"
-        For i = 0 To Main.Sessions.Count - 1
-            If susers.IndexOf("|" & Main.Sessions(i).User & "|") = -1 Then
-                susers = susers & Main.Sessions(i).User & "|"
-                Main.ACTIVESESSIONS = Main.ACTIVESESSIONS + 1
-            End If
-        Next
+            Dim susers As String = "|"
+            For i = 0 To Main.Sessions.Count - 1
+                If susers.IndexOf("|" & Main.Sessions(i).User & "|") = -1 Then
+                    susers = susers & Main.Sessions(i).User & "|"
+                    Main.ACTIVESESSIONS = Main.ACTIVESESSIONS + 1
+                End If
+            Next
+        End SyncLock
         ' In personal mode, more than iMaxSessions distinct users sends the new session to log
         ' off. The session stays in Main.Sessions until Session_End removes it.
         If (Main.ACTIVESESSIONS > iMaxSessions) And Main.ISPERSONAL Then
@@ -433,36 +436,41 @@ Public Class [Global]
         ' Fires upon attempting to authenticate the use
     End Sub
 
+    Private Shared ReadOnly LogsLock As New Object
+
     Sub SaveLogs()
         ' There is one log file per day, named from month, day and year without zero padding.
         Dim slogpath As String = Main.LOGPATH & "\HCLog" & Date.Now.Month & "_" & Date.Now.Day & "_" & Date.Now.Year & ".xml"
         Dim mdata As DataSet
-        Try
-            ' A new day's file is seeded from XMLLogsData so that ReadXml finds the table that
-            ' the rows are appended to.
-            If Not System.IO.File.Exists(slogpath) Then
-                Dim myfs As FileStream = New FileStream(slogpath, FileMode.Create)
-                Dim mysw As StreamWriter = New StreamWriter(myfs)
-                mysw.Write(Main.XMLLogsData)
-                mysw.Close()
-                myfs.Close()
-            End If
-            mdata = New DataSet
-            mdata.ReadXml(slogpath)
-            Dim mlog As Main.Log
-            Dim newRow As DataRow
-            For Each mlog In Session("SK_LOGS")
-                newRow = mdata.Tables(0).NewRow
-                newRow("time") = mlog.Time
-                newRow("user") = mlog.User
-                newRow("action") = mlog.Action
-                newRow("parameters") = mlog.Parameters
-                mdata.Tables(0).Rows.Add(newRow)
-            Next
-            ' The whole file is rewritten with the old rows plus this session's rows. Any
-            ' failure is swallowed, and the session's entries are then not written.
-            mdata.WriteXml(slogpath)
-        Catch : End Try
+        ' Sessions that end together append to the same day's file one after the other.
+        SyncLock LogsLock
+            Try
+                ' A new day's file is seeded from XMLLogsData so that ReadXml finds the table that
+                ' the rows are appended to.
+                If Not System.IO.File.Exists(slogpath) Then
+                    Dim myfs As FileStream = New FileStream(slogpath, FileMode.Create)
+                    Dim mysw As StreamWriter = New StreamWriter(myfs)
+                    mysw.Write(Main.XMLLogsData)
+                    mysw.Close()
+                    myfs.Close()
+                End If
+                mdata = New DataSet
+                mdata.ReadXml(slogpath)
+                Dim mlog As Main.Log
+                Dim newRow As DataRow
+                For Each mlog In Session("SK_LOGS")
+                    newRow = mdata.Tables(0).NewRow
+                    newRow("time") = mlog.Time
+                    newRow("user") = mlog.User
+                    newRow("action") = mlog.Action
+                    newRow("parameters") = mlog.Parameters
+                    mdata.Tables(0).Rows.Add(newRow)
+                Next
+                ' The whole file is rewritten with the old rows plus this session's rows. Any
+                ' failure is swallowed, and the session's entries are then not written.
+                mdata.WriteXml(slogpath)
+            Catch : End Try
+        End SyncLock
     End Sub
 
     Sub Session_End(ByVal sender As Object, ByVal e As EventArgs)
@@ -470,12 +478,14 @@ Public Class [Global]
         Session("SK_LOGS").Add(New Main.Log(Date.Now.ToLongTimeString, Session("SK_USER_NAME"), "LOG OFF", ""))
         Dim i As Integer
         ' Only the first entry with this SessionID is removed.
-        For i = 0 To Main.Sessions.Count - 1
-            If Main.Sessions(i).SessionID = Session.SessionID Then
-                Main.Sessions.RemoveAt(i)
-                Exit For
-            End If
-        Next
+        SyncLock Main.Sessions
+            For i = 0 To Main.Sessions.Count - 1
+                If Main.Sessions(i).SessionID = Session.SessionID Then
+                    Main.Sessions.RemoveAt(i)
+                    Exit For
+                End If
+            Next
+        End SyncLock
         ' Failures in FTP or temp-folder cleanup are ignored, so logs and settings are still
         ' saved.
         If Main.USE_FTP_UPLOAD_DOWNLOAD Then

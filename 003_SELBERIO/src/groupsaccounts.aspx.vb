@@ -114,13 +114,14 @@ Public Class groupsaccounts
     End Sub
 
     Sub AddNewGroup(ByVal source As Object, ByVal e As EventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         If inputname.Text.Replace("'", "''") = "" Then
             lblinfo.Text = "Empty name!"
             Exit Sub
         End If
 
-        Dim groupname As String = inputname.Text.Replace("'", "''") 'new
+        Dim groupname As String = inputname.Text 'new
 
         ' new groups - add
         Dim dsadd As New DataSet()
@@ -158,6 +159,7 @@ Public Class groupsaccounts
     End Sub
 
     Public Sub gridusers_UpdateCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         Dim ds As DataSet
 
@@ -166,8 +168,8 @@ Public Class groupsaccounts
 
         Dim iii As Integer
 
-        Dim groupname As String = CType(e.Item.FindControl("txtname"), TextBox).Text.Replace("'", "''")
-        Dim oldgroupname As String = CType(e.Item.FindControl("txtoldname"), Literal).Text.Replace("'", "''")
+        Dim groupname As String = CType(e.Item.FindControl("txtname"), TextBox).Text
+        Dim oldgroupname As String = CType(e.Item.FindControl("txtoldname"), Literal).Text
 
 
         If UCase(groupname) <> UCase(oldgroupname) Then
@@ -203,6 +205,7 @@ Public Class groupsaccounts
     End Sub
 
     Public Sub gridusers_DeleteCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         Dim ds As DataSet
 
@@ -226,6 +229,7 @@ Public Class groupsaccounts
     End Sub
 
     Public Sub gridusers_SortCommand(ByVal source As Object, ByVal e As DataGridSortCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
 
         Session("SK_GROUPSACCOUNTS_SORT_EXPRESSION") = e.SortExpression 'Save in session how has to be sorted
 
@@ -235,6 +239,7 @@ Public Class groupsaccounts
     End Sub
 
     Public Sub gridusers_EditCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
 
         grid.EditItemIndex = e.Item.ItemIndex
         Dim ds As DataSet = GetDataSet()
@@ -243,6 +248,7 @@ Public Class groupsaccounts
     End Sub
 
     Public Sub gridusers_CancelCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
 
         grid.EditItemIndex = -1
         Dim ds As DataSet = GetDataSet()
@@ -251,7 +257,7 @@ Public Class groupsaccounts
     End Sub
 
     Sub SelectBtn_Click(ByVal sender As Object, ByVal e As CommandEventArgs)
-        Response.Redirect("viewmembers.aspx?name=" & e.CommandArgument)
+        Response.Redirect("viewmembers.aspx?name=" & Server.UrlEncode(e.CommandArgument))
     End Sub
 
 

@@ -50,7 +50,7 @@
 <%   End If
    Next %>
 <td>
-<% If IsViewable(info.Ext) And info.Itemtype = FileFoldType.FILE_TYPE Then %><a href="getfile.aspx?view=1&file=<%= Server.UrlEncode(Server.UrlEncode(info.Name)) %>" target="_blank"><%= L.GetText("VIEW") %></a> <% End If %>
+<% If IsViewable(info.Ext) And info.Itemtype = FileFoldType.FILE_TYPE Then %><a href="getfile.aspx?view=1&file=<%= Server.UrlEncode(info.Name) %>" target="_blank"><%= L.GetText("VIEW") %></a> <% End If %>
 <% If IsEditable(info.Ext) And info.Itemtype = FileFoldType.FILE_TYPE Then %><a href="Editfile.aspx?file=<%= Server.UrlEncode(info.Name) %>"><%= L.GetText("EDIT") %></a> <% End If %>
 <% If info.Ext = "ZIP" And info.Itemtype = FileFoldType.FILE_TYPE And F.CanUnzip Then %><a href="viewzipcontent.aspx?file=<%= Server.UrlEncode(info.Name) %>"><%= L.GetText("CONTENT") %></a> <% End If %>
 <a href="onefileprop.aspx?fileorfolder=<%= Server.UrlEncode(Session("SK_DIR") & SlForDir(Session("SK_DIR")) & info.Name) %>"><%= L.GetText("INFO") %></a>

@@ -105,8 +105,7 @@ Public Class list
             If Session("SK_REPLACE_BACKSLASH") Then url = url.Replace("\", "/")
             Return url
         End If
-        ' getfile.aspx decodes the value it reads once more, so it is encoded twice.
-        Return "getfile.aspx?file=" & Server.UrlEncode(Server.UrlEncode(name))
+        Return "getfile.aspx?file=" & Server.UrlEncode(name)
     End Function
 
     Protected Function IsViewable(ByVal ext As String) As Boolean

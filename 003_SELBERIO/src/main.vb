@@ -203,7 +203,13 @@ Public Module Main
         If (SettingsStr <> "") Then
             UserSetsXMLDoc.Load(USERSSETTINGSPATH)
             ' Names are stored upper-cased, so lookups ignore the case of UserName.
-            UserSetRow = UserSetsXMLDoc.DocumentElement.SelectSingleNode("descendant::user[name='" & UserName.ToUpper & "']")
+            UserSetRow = Nothing
+            For Each CandidateRow As System.Xml.XmlNode In UserSetsXMLDoc.DocumentElement.SelectNodes("descendant::user")
+                If CandidateRow.Item("name").InnerText = UserName.ToUpper Then
+                    UserSetRow = CandidateRow
+                    Exit For
+                End If
+            Next
             If Not UserSetRow Is Nothing Then
                 UserSetRow.Item("data").InnerText = SettingsStr
             Else
@@ -276,13 +282,13 @@ Public Module Main
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
         If Arr.Length >= 4 AndAlso Arr(0) = 0 AndAlso Arr(1) = 0 AndAlso Arr(2) = &HFE AndAlso Arr(3) = &HFF Then
-            Return System.Text.Encoding.GetEncoding("UTF-32")
+            Return System.Text.Encoding.GetEncoding("UTF-32BE")
         End If
         If Arr.Length >= 4 AndAlso Arr(0) = 41 AndAlso Arr(1) = 0 AndAlso Arr(2) = 0 AndAlso Arr(3) = 0 Then
             Return System.Text.Encoding.GetEncoding("UTF-32")
         End If
         If Arr.Length >= 4 AndAlso Arr(0) = 0 AndAlso Arr(1) = 0 AndAlso Arr(2) = 0 AndAlso Arr(3) = 41 Then
-            Return System.Text.Encoding.GetEncoding("UTF-32")
+            Return System.Text.Encoding.GetEncoding("UTF-32BE")
         End If
         If Arr.Length >= 3 AndAlso Arr(0) = &HEF AndAlso Arr(1) = &HBB AndAlso Arr(2) = &HBF Then
             Return System.Text.Encoding.GetEncoding("UTF-8")
@@ -489,6 +495,15 @@ Public Module Main
         Return ("")
     End Function
 
+    ''' <summary>
+    ''' True when the session holds the administrator's name and password, as the administration
+    ''' pages store them. Their postback handlers check it too: a postback runs them whatever
+    ''' Page_Load showed.
+    ''' </summary>
+    Public Function AdminLoggedOn(ByVal Session As System.Web.SessionState.HttpSessionState) As Boolean
+        Return Session("SK_ADMIN_PANEL_NAME") <> "" And UCase(Session("SK_ADMIN_PANEL_NAME")) = UCase(ADMINNAME) And UCase(Session("SK_ADMIN_PANEL_PASSWORD")) = UCase(ADMINPASSWORD)
+    End Function
+
     Public Function DeleteDangerouseRoots(ByVal path As String) As String
         If (path <> "") Then
             Dim sb As New System.Text.StringBuilder(path)
@@ -502,6 +517,7 @@ Public Module Main
                 sb.Replace("../", "")
                 sb.Replace("..\", "")
                 sb.Replace("/..", "")
+                If sb.ToString() = ".." Then sb.Length = 0
             Loop While sb.ToString() <> prev
             Return (sb.ToString())
         End If
@@ -933,11 +949,11 @@ Public Module Main
             Name = nm
         End Sub
         Public Overloads Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return (String.Compare(Name, obj.Name, True) <> 0)
+            Return (String.Compare(Name, obj.Name, True) = 0)
         End Function
         Public Overloads Function Equals(ByVal obj As String) As Boolean
             If (obj.GetType Is GetType(String)) Then
-                Return (String.Compare(Name, obj, True) <> 0)
+                Return (String.Compare(Name, obj, True) = 0)
             End If
         End Function
         Public Name As String
@@ -963,7 +979,7 @@ Public Module Main
             Access = 0
         End Sub
         Public Overloads Overrides Function Equals(ByVal obj As Object) As Boolean
-            Return (String.Compare(Name, obj.Name, True) <> 0)
+            Return (String.Compare(Name, obj.Name, True) = 0)
         End Function
         Public Access As Integer
         Public Name As String = ""

@@ -45,7 +45,7 @@ Public Class Savefile
 
         If File.Exists(fileName) = False Then
             Session("SK_ERROR_MESSAGE") = "<img width=""16"" height=""16"" src=""images/errorsmall.gif"">" & _
-            String.Format(Session("SK_LANGUAGE").GetText("COMMON", "FILE_NOT_FOUND"), fPath)
+            String.Format(Session("SK_LANGUAGE").GetText("COMMON", "FILE_NOT_FOUND"), Server.HtmlEncode(fPath))
         Else
             Dim filesize As Double
 
@@ -86,7 +86,7 @@ Public Class Savefile
                     Session("SK_ERROR_MESSAGE") = Session("SK_LANGUAGE").GetText("SAVEFILE", "SAVED")
                 Catch ex As Exception
                     Session("SK_ERROR_MESSAGE") = "<img width=""16"" height=""16"" src=""images/errorsmall.gif"">" & _
-                     String.Format(Session("SK_LANGUAGE").GetText("SAVEFILE", "DONT_HAVE_PERMISSIONS"), fPath) & _
+                     String.Format(Session("SK_LANGUAGE").GetText("SAVEFILE", "DONT_HAVE_PERMISSIONS"), Server.HtmlEncode(fPath)) & _
                     Session("SK_LANGUAGE").GetText("COMMON", "ERROR_DESCRIPTION") & ex.Message
                 Finally
                     ' The stream is Nothing when opening the file failed.

@@ -111,10 +111,9 @@ function UpdateNodes(node, pairs) {
   return lastid;
 }
 
-// findfile.aspx: one file found (folder as the user sees it, ending in a backslash). getfile.aspx
-// decodes the value it reads once more, so it is encoded twice.
+// findfile.aspx: one file found (folder as the user sees it, ending in a backslash).
 function afs(folder, name) {
-  document.write('<div><a href="getfile.aspx?fullpath=' + encodeURIComponent(encodeURIComponent(folder + name)) + '">' + esc(folder + name) + '</a></div>');
+  document.write('<div><a href="getfile.aspx?fullpath=' + encodeURIComponent(folder + name) + '">' + esc(folder + name) + '</a></div>');
 }
 
 // ProgressBar.aspx: the upload's bar (halfPercent of 50 steps) and its sizes, as HTML.

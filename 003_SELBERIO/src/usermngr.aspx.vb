@@ -155,29 +155,29 @@ Public Class usermanager
         If inputHomeDirectory.Checked Then
             path.Location = "%HOME%"
         Else
-            path.Location = Me.inputLocation.Text.Replace("'", "''")
+            path.Location = Me.inputLocation.Text
         End If
-        path.Name = Me.inputfolderName.Text.Replace("'", "''")
-        path.Description = Me.inputDescription.Text.Replace("'", "''")
+        path.Name = Me.inputfolderName.Text
+        path.Description = Me.inputDescription.Text
         If inputQuota.SelectedIndex <> 0 Then
-            path.Quota = Me.inputQuotaInteger.Text.Replace("'", "''") + inputQuota.SelectedItem.Value.Replace("'", "''")
+            path.Quota = Me.inputQuotaInteger.Text + inputQuota.SelectedItem.Value
         Else
-            path.Quota = Me.inputQuota.SelectedItem.Value.Replace("'", "''")
+            path.Quota = Me.inputQuota.SelectedItem.Value
         End If
 
-        path.CanModify = Me.inputModify.SelectedItem.Value.Replace("'", "''")
-        path.CanUpload = Me.inputUpload.SelectedItem.Value.Replace("'", "''")
-        path.CanZip = Me.inputZip.SelectedItem.Value.Replace("'", "''")
-        path.CanUnzip = Me.inputUnzip.SelectedItem.Value.Replace("'", "''")
-        path.CanSetAttrib = Me.inputSetattrib.SelectedItem.Value.Replace("'", "''")
+        path.CanModify = Me.inputModify.SelectedItem.Value
+        path.CanUpload = Me.inputUpload.SelectedItem.Value
+        path.CanZip = Me.inputZip.SelectedItem.Value
+        path.CanUnzip = Me.inputUnzip.SelectedItem.Value
+        path.CanSetAttrib = Me.inputSetattrib.SelectedItem.Value
         If inputMaxfilesize.SelectedIndex <> 0 Then
-            path.MaxFileSize = Me.inputMaxfilesizeInteger.Text.Replace("'", "''") + inputMaxfilesize.SelectedItem.Value.Replace("'", "''")
+            path.MaxFileSize = Me.inputMaxfilesizeInteger.Text + inputMaxfilesize.SelectedItem.Value
         Else
-            path.MaxFileSize = Me.inputMaxfilesize.SelectedItem.Value.Replace("'", "''")
+            path.MaxFileSize = Me.inputMaxfilesize.SelectedItem.Value
         End If
 
-        path.UnUploaded = Me.inputUnuploaded.Text.Replace("'", "''")
-        path.Properties = Me.lblProperties.Text.Replace("'", "''")
+        path.UnUploaded = Me.inputUnuploaded.Text
+        path.Properties = Me.lblProperties.Text
         If path.Properties.EndsWith("*") Then
             path.Properties = path.Properties.Remove(path.Properties.Length - 1, 1)
         End If
@@ -241,6 +241,7 @@ Public Class usermanager
     End Sub
 
     Sub AddNewUser(ByVal source As Object, ByVal e As EventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         If ((NameList.Visible And NameList.SelectedIndex = 0) Or (inputName.Visible And Me.inputName.Text.Replace("'", "''") = "")) Then
             lblinfo.Text = "Empty " + Me.inputType.SelectedItem.Value + " name!"
@@ -266,9 +267,9 @@ Public Class usermanager
         Dim i As Integer
 
         If (NameList.Visible = True) Then
-            objName = Me.NameList.SelectedItem.Value.Replace("'", "''")
+            objName = Me.NameList.SelectedItem.Value
         Else
-            objName = Me.inputName.Text.Replace("'", "''")
+            objName = Me.inputName.Text
         End If
         If Session("SK_USERMANAGER_FOLDERS_COUNT") Is Nothing Then
             lblinfo.Text = "You must add at least one folder!"
@@ -340,18 +341,18 @@ Public Class usermanager
         row = foldersDs.Tables(0).NewRow()
         row.Item("name") = objName
         row.Item("type") = inputType.SelectedItem.Value
-        row.Item("folderlocation") = importingLocation.Replace("'", "''")
-        row.Item("foldername") = importingName.Replace("'", "''")
-        row.Item("description") = importingDescription.Replace("'", "''")
-        row.Item("quota") = importingQuota.Replace("'", "''")
-        row.Item("modify") = importingCanModify.Replace("'", "''")
-        row.Item("upload") = importingCanUpload.Replace("'", "''")
-        row.Item("zip") = importingCanZip.Replace("'", "''")
-        row.Item("unzip") = importingCanUnzip.Replace("'", "''")
-        row.Item("setattrib") = importingCanSetAttrib.Replace("'", "''")
-        row.Item("maxfilesize") = importingMaxFileSize.Replace("'", "''")
-        row.Item("unuploaded") = importingUnuploaded.Replace("'", "''")
-        row.Item("properties") = importingProperties.Replace("'", "''")
+        row.Item("folderlocation") = importingLocation
+        row.Item("foldername") = importingName
+        row.Item("description") = importingDescription
+        row.Item("quota") = importingQuota
+        row.Item("modify") = importingCanModify
+        row.Item("upload") = importingCanUpload
+        row.Item("zip") = importingCanZip
+        row.Item("unzip") = importingCanUnzip
+        row.Item("setattrib") = importingCanSetAttrib
+        row.Item("maxfilesize") = importingMaxFileSize
+        row.Item("unuploaded") = importingUnuploaded
+        row.Item("properties") = importingProperties
 
         foldersDs.Tables(0).Rows.Add(row)
         foldersDs.WriteXml(FOLDERSINFOFILE)
@@ -387,6 +388,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_UpdateCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         Dim editds As DataSet
         Dim i As Integer
         Dim Drv As DataRow
@@ -397,18 +399,18 @@ Public Class usermanager
         For i = 0 To infofds.Tables(0).Rows.Count - 1
             Drv = infofds.Tables(0).Rows(i)
             If Drv.Item("name") = e.Item.Cells(0).Text Then
-                Drv.Item("folderlocation") = CType(e.Item.FindControl("txtpath"), TextBox).Text.Replace("'", "''")
-                Drv.Item("foldername") = CType(e.Item.FindControl("txtpathnames"), TextBox).Text.Replace("'", "''")
-                Drv.Item("description") = CType(e.Item.FindControl("txtdescription"), TextBox).Text.Replace("'", "''")
-                If Not ISADVERSION Then Drv.Item("quota") = CType(e.Item.FindControl("txtquota"), TextBox).Text.Replace("'", "''")
-                Drv.Item("modify") = CType(e.Item.FindControl("txtModify"), TextBox).Text.Replace("'", "''")
-                Drv.Item("upload") = CType(e.Item.FindControl("txtupload"), TextBox).Text.Replace("'", "''")
-                Drv.Item("zip") = CType(e.Item.FindControl("txtzip"), TextBox).Text.Replace("'", "''")
-                Drv.Item("unzip") = CType(e.Item.FindControl("txtunzip"), TextBox).Text.Replace("'", "''")
-                Drv.Item("setattrib") = CType(e.Item.FindControl("txtsetattrib"), TextBox).Text.Replace("'", "''")
-                Drv.Item("maxfilesize") = CType(e.Item.FindControl("txtmaxfilesize"), TextBox).Text.Replace("'", "''")
-                Drv.Item("unuploaded") = CType(e.Item.FindControl("txtunuploaded"), TextBox).Text.Replace("'", "''")
-                Drv.Item("properties") = CType(e.Item.FindControl("txtproperties"), TextBox).Text.Replace("'", "''")
+                Drv.Item("folderlocation") = CType(e.Item.FindControl("txtpath"), TextBox).Text
+                Drv.Item("foldername") = CType(e.Item.FindControl("txtpathnames"), TextBox).Text
+                Drv.Item("description") = CType(e.Item.FindControl("txtdescription"), TextBox).Text
+                If Not ISADVERSION Then Drv.Item("quota") = CType(e.Item.FindControl("txtquota"), TextBox).Text
+                Drv.Item("modify") = CType(e.Item.FindControl("txtModify"), TextBox).Text
+                Drv.Item("upload") = CType(e.Item.FindControl("txtupload"), TextBox).Text
+                Drv.Item("zip") = CType(e.Item.FindControl("txtzip"), TextBox).Text
+                Drv.Item("unzip") = CType(e.Item.FindControl("txtunzip"), TextBox).Text
+                Drv.Item("setattrib") = CType(e.Item.FindControl("txtsetattrib"), TextBox).Text
+                Drv.Item("maxfilesize") = CType(e.Item.FindControl("txtmaxfilesize"), TextBox).Text
+                Drv.Item("unuploaded") = CType(e.Item.FindControl("txtunuploaded"), TextBox).Text
+                Drv.Item("properties") = CType(e.Item.FindControl("txtproperties"), TextBox).Text
             End If
         Next
         infofds.WriteXml(FOLDERSINFOFILE)
@@ -420,6 +422,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_DeleteCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         Dim editds As DataSet
         Dim i As Integer
@@ -447,6 +450,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_SortCommand(ByVal source As Object, ByVal e As DataGridSortCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
 
         ' Rebind the dataset with the new sort expression
         Session("SK_USERMANAGER_SORT_EXPRESSION") = e.SortExpression
@@ -456,6 +460,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_PageIndexChanged(ByVal source As Object, ByVal e As DataGridPageChangedEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         grid.CurrentPageIndex = e.NewPageIndex
 
         'Apply the same sort that existed on the Column.SortExpression when paging
@@ -467,6 +472,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_EditCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         Dim editds As DataSet
         grid.EditItemIndex = e.Item.ItemIndex
         editds = GetDataSet()
@@ -474,6 +480,7 @@ Public Class usermanager
     End Sub
 
     Public Sub gridusers_CancelCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         Dim canceleditds As DataSet
         grid.EditItemIndex = -1
         canceleditds = GetDataSet()
@@ -648,9 +655,9 @@ Public Class usermanager
                 Dim value As String
                 domain = User.Identity.Name.Split("\"c)(0)
                 If NameList.Visible Then
-                    value = Me.NameList.SelectedItem.Value.Replace("'", "''")
+                    value = Me.NameList.SelectedItem.Value
                 Else
-                    value = Me.inputName.Text.Replace("'", "''")
+                    value = Me.inputName.Text
                 End If
                 If String.Compare(GET_AD_INFO_TYPE, "GARMETIX_COM", True) = 0 Then
                     Server.Execute("ADCOMInfo.aspx?command=GETHOMEDIR" & "&domain=" & Server.UrlEncode(domain) & "&user=" & Server.UrlEncode(value))

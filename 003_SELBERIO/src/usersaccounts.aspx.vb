@@ -135,6 +135,7 @@ Public Class usersaccounts
 
 
     Public Sub AddNewUser(ByVal source As Object, ByVal e As EventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
         Dim i As Integer
         Dim kk As Integer = 1
@@ -144,11 +145,10 @@ Public Class usersaccounts
             Return
         End If
 
-        ' use safe strings for searchd expressions
-        ' used for IndexOf method 
+        ' name and password are stored as typed
         '---------------------------------
-        Dim qname As String = inputname.Text.Replace("'", "''")
-        Dim qpassword As String = inputpassword.Text.Replace("'", "''")
+        Dim qname As String = inputname.Text
+        Dim qpassword As String = inputpassword.Text
 
         'use XML to load correct data(quoted/unquoted) from file
         Dim ds As New DataSet
@@ -200,6 +200,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_UpdateCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
 
         ' editing information in XML file
@@ -209,7 +210,7 @@ Public Class usersaccounts
 
         Dim i As Integer
 
-        Dim qname As String = CType(e.Item.FindControl("txtname"), TextBox).Text.Replace("'", "''")
+        Dim qname As String = CType(e.Item.FindControl("txtname"), TextBox).Text
 
         ' check if new name is unique
         ' multiple usernames allowed, but no case safe
@@ -232,7 +233,7 @@ Public Class usersaccounts
                 ' Update in dataset, but not uploaded to file
                 ' ------------------
                 curr("name") = qname
-                curr("password") = CType(e.Item.FindControl("txtpassword"), TextBox).Text.Replace("'", "''")
+                curr("password") = CType(e.Item.FindControl("txtpassword"), TextBox).Text
                 Exit For
             End If
         Next
@@ -255,6 +256,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_DeleteCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         lblinfo.Text = ""
 
         ' delete from XML file
@@ -303,6 +305,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_SortCommand(ByVal source As Object, ByVal e As DataGridSortCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         ' if apply different sort option, save this sort option 
         ' save the expression, ("name DESC","surname, name", etc.)
         Session("SK_USERSACCOUNTS_SORT_EXPRESSION") = e.SortExpression
@@ -314,6 +317,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_PageIndexChanged(ByVal source As Object, ByVal e As DataGridPageChangedEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
 
         grid.CurrentPageIndex = e.NewPageIndex
         Dim ds As DataSet
@@ -323,6 +327,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_EditCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         grid.EditItemIndex = e.Item.ItemIndex
         ' bind data to DataGrid
         Dim ds As DataSet
@@ -332,6 +337,7 @@ Public Class usersaccounts
     End Sub
 
     Public Sub gridusers_CancelCommand(ByVal source As Object, ByVal e As DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         grid.EditItemIndex = -1
         ' bind data to DataGrid
         Dim ds As DataSet

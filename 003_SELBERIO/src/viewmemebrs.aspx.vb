@@ -114,7 +114,7 @@ Public Class viewmemebrs
         Dim NewRow As DataRow
         Dim newitem As ListItem
 
-        Dim users As String
+        Dim users As String = ""
         Dim i As Integer
         ' The first group whose name matches, ignoring case, supplies the member string.
         For i = 0 To ds.Tables("group").Rows.Count - 1
@@ -128,7 +128,7 @@ Public Class viewmemebrs
         i = 0
         ' The first row of the user table is dropped, so that user appears in neither the dropdown
         ' nor the grid.
-        ds.Tables("user").Rows(0).Delete()
+        ds.Tables("user").Rows.RemoveAt(0)
         While i <= ds.Tables("user").Rows.Count - 1
             NewRow = ds.Tables("user").Rows(i)
             ' Wrapping the id in pipes stops partial matches. For example, "|3|12|" contains
@@ -141,7 +141,7 @@ Public Class viewmemebrs
                 userslst.Items.Add(newitem)
 
                 'Remove After Add
-                ds.Tables("user").Rows(i).Delete()
+                ds.Tables("user").Rows.RemoveAt(i)
                 'Repeat i
                 i = i - 1
             End If
@@ -204,6 +204,7 @@ Public Class viewmemebrs
     End Sub
 
     Sub AddNewUser(ByVal source As System.Object, ByVal e As System.EventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         Dim SelectString As String = Request.QueryString("name")
 
         lblinfo.Text = ""
@@ -238,6 +239,7 @@ Public Class viewmemebrs
     End Sub
 
     Sub gridusers_DeleteCommand(ByVal source As System.Object, ByVal e As System.Web.UI.WebControls.DataGridCommandEventArgs)
+        If Not AdminLoggedOn(Session) Then Exit Sub
         Dim SelectString As String = Request.QueryString("name")
 
         lblinfo.Text = ""
@@ -273,6 +275,7 @@ Public Class viewmemebrs
 
     Sub gridusers_PageIndexChanged(ByVal source As Object, ByVal e As System.Web.UI.WebControls.DataGridPageChangedEventArgs)
         ' The grid needs rebinding before the new page index shows.
+        If Not AdminLoggedOn(Session) Then Exit Sub
         grid.CurrentPageIndex = e.NewPageIndex
         ShowList()
     End Sub
