@@ -85,10 +85,10 @@ Module Module1
         Dim GET_AD_INFO_TYPE As String
         Dim GARMETIX_USER_NAME As String
         Dim GARMETIX_DOMAIN_NAME As String
-        Dim GARMETIX_COMPUTER_NAME As String
+        Dim GARMETIX_ACCOUNT_NAME As String
         Dim GARMETIX_USER_PASSWORD As String
 
-        Dim err As Boolean
+        Dim loggedOn As Boolean
         Dim val As Integer
         Dim token As IntPtr
         Dim tokenDuplicate As IntPtr
@@ -115,19 +115,19 @@ Module Module1
             ' "CORP\svc" gives domain "CORP" and, from index 1, user "svc", which is what
             ' LogonUserA gets as the user name. Text after a second backslash is dropped.
             GARMETIX_DOMAIN_NAME = GARMETIX_USER_NAME.Split("\")(0)
-            GARMETIX_COMPUTER_NAME = GARMETIX_USER_NAME.Split("\")(1)
+            GARMETIX_ACCOUNT_NAME = GARMETIX_USER_NAME.Split("\")(1)
             GARMETIX_USER_PASSWORD = ConfigurationSettings.AppSettings("GARMETIX_USER_PASSWORD")
         End If
 
         ' When GARMETIX_USER_NAME is empty this stays unset, no logon happens and every call runs
         ' under the current process identity.
-        If GARMETIX_COMPUTER_NAME <> "" Then
+        If GARMETIX_ACCOUNT_NAME <> "" Then
             LogOnUsed = True
             token = IntPtr.Zero
             tokenDuplicate = IntPtr.Zero
 
             Try
-                err = LogonUserA(GARMETIX_COMPUTER_NAME, _
+                loggedOn = LogonUserA(GARMETIX_ACCOUNT_NAME, _
           GARMETIX_DOMAIN_NAME, _
           GARMETIX_USER_PASSWORD, _
           LOGON32_LOGON_NETWORK_CLEARTEXT, _
@@ -136,7 +136,7 @@ Module Module1
 
                 ' Read straight after LogonUserA so no later call overwrites the error code.
                 val = GetLastError()
-                If Not err Then
+                If Not loggedOn Then
                     RetError = "Can't log on GARMETIX_USER_NAME account, error code " & val & ". See Readme.htm, troubleshooting section. Or contact with developer, developer@support.example"
                 End If
                 ' Level 2 is SecurityImpersonation. If the logon failed, token is zero, this
