@@ -3,9 +3,8 @@
 ''' quoted value is absent.
 ''' </summary>
 Friend Class PartHeader
-    ' Fields
     Public _partName As String = Nothing
     Public _partFilename As String = Nothing
     Public _partContentType As String = Nothing
 
-    End Class
+End Class

@@ -365,7 +365,7 @@ Public Class UploadModule
     ''' key or the closing quote is missing, and "" for empty quotes. A value ends at its first
     ''' quote.
     ''' </summary>
-    Private Function ExractValueFromContentDispositionHeader(ByRef l As String, ByVal pos As Integer, ByRef name As String) As String
+    Private Function ExtractValueFromContentDispositionHeader(ByRef l As String, ByVal pos As Integer, ByRef name As String) As String
         Dim strToLookFor As String
         Dim valueStartPos As Integer
         Dim valueEndPos As Long
@@ -405,8 +405,8 @@ Public Class UploadModule
             If ptr >= 0 Then
                 Dim str As String = Line.Substring(0, ptr)
                 If (String.Compare(str, "Content-Disposition", True, CultureInfo.InvariantCulture) = 0) Then
-                    header._partName = ExractValueFromContentDispositionHeader(Line, ptr + 1, "name")
-                    header._partFilename = ExractValueFromContentDispositionHeader(Line, ptr + 1, "filename")
+                    header._partName = ExtractValueFromContentDispositionHeader(Line, ptr + 1, "name")
+                    header._partFilename = ExtractValueFromContentDispositionHeader(Line, ptr + 1, "filename")
                 Else
                     If (String.Compare(str, "Content-Type", True, CultureInfo.InvariantCulture) = 0) Then
                         header._partContentType = Line.Substring(ptr + 1).Trim()
@@ -462,7 +462,7 @@ Public Class UploadModule
         Dim cntDefis As Integer
         Dim new_boundary As Boolean
         Dim file_start As Boolean
-        Dim writingfile As Boolean ' Нужно прочитать следующую порцию из запроса
+        Dim readFromRequest As Boolean ' Нужно прочитать следующую порцию из запроса
         Dim SecondsDoneKey As String
 
         ''''''''''''''''''''''''''''''''''''''''''''
@@ -476,20 +476,20 @@ Public Class UploadModule
         Dim f_found_boundary_first As Boolean
         Dim f_found_boundary_last As Boolean
         Dim buf_size As Long ' Количество байт в Form_Buffer
-        Dim readPos As Long ' Сколько байт из Form_Buffer уже перенесено в rr
+        Dim readPos As Long ' Сколько байт из Form_Buffer уже перенесено в scanBuffer
         Dim copyCount As Long
-        Dim default_boundary As Boolean ' Найден завершающий разделитель
-        Dim rr() As Byte ' Рабочий буфер поиска разделителей
-        Dim rr_end As Long ' Количество байт в rr
-        Dim rr_max As Long
-        Dim searchPos As Long ' Позиция в rr, с которой ищем
+        Dim closeBoundaryFound As Boolean ' Найден завершающий разделитель
+        Dim scanBuffer() As Byte ' Рабочий буфер поиска разделителей
+        Dim scanBufferEnd As Long ' Количество байт в scanBuffer
+        Dim scanBufferMax As Long
+        Dim searchPos As Long ' Позиция в scanBuffer, с которой ищем
         Dim chunk_start As Long
         Dim chunk_end As Long
-        Dim view_max As Integer ' Размер порции, переносимой в rr
-        Dim readNext As Boolean ' Нужно перенести следующую порцию в rr
+        Dim view_max As Integer ' Размер порции, переносимой в scanBuffer
+        Dim readNext As Boolean ' Нужно перенести следующую порцию в scanBuffer
         Dim headerParsed As Boolean
         Dim bufferResized As Boolean
-        Dim NewGuid As String
+        Dim fileslistkey As String
         Dim path As String
         Dim uploadedFile As File
         Dim tempGuid As String
@@ -507,8 +507,8 @@ Public Class UploadModule
         Dim startTime As Date
         Dim secondsBegin As Date
         Dim elapsed As TimeSpan
-        Dim sec As Double
-        Dim bytesDone As Object
+        Dim bytesPerMs As Double
+        Dim bytesDone As Long
 
         Dim request As System.Web.HttpWorkerRequest
 
@@ -527,8 +527,7 @@ Public Class UploadModule
                     SecondsDoneKey = app.Context.Request.QueryString("guid") & "secondsdone"
                     secondsleftkey = app.Context.Request.QueryString("guid") & "secondsleft"
                     bytespersecondkey = app.Context.Request.QueryString("guid") & "bytespersecond"
-                    ' Despite its name, this is the key of the file list.
-                    NewGuid = app.Context.Request.QueryString("guid") & "filesarraylist"
+                    fileslistkey = app.Context.Request.QueryString("guid") & "filesarraylist"
                     path = app.Application("UPLOAD_TEMP_PATH")
                     ' A missing Application value is Nothing, which VB compares equal to "".
                     If path = "" Then Throw New Exception("Application(""UPLOAD_TEMP_PATH"") is empty")
@@ -537,16 +536,13 @@ Public Class UploadModule
 
                     bufferSize = app.Application(bufferSizeKey) ' получаем размер буфера
 
-                    Dim currentContext As System.Web.HttpContext
-                    currentContext = System.Web.HttpContext.Current
-
                     ' The worker request gives raw access to the body through
                     ' GetPreloadedEntityBody and ReadEntityBody.
-                    request = CType(currentContext, System.IServiceProvider).GetService(GetType(System.Web.HttpWorkerRequest))
+                    request = CType(System.Web.HttpContext.Current, System.IServiceProvider).GetService(GetType(System.Web.HttpWorkerRequest))
 
                     ' Created before parsing, so Files(guid) returns a list rather than Nothing
                     ' while the upload runs.
-                    app.Application(NewGuid) = New System.Collections.ArrayList
+                    app.Application(fileslistkey) = New System.Collections.ArrayList
                     setTotalSize(totalsizekey, app.Context.Request.ContentLength)
 
                     'charset
@@ -577,7 +573,7 @@ Public Class UploadModule
 
                     Boundary = Me.GetBoundary(app.Context.Request)
 
-                    default_boundary = False
+                    closeBoundaryFound = False
                     ' The delimiters use the same encoding that decodes the part headers. Boundary
                     ' "xyz" gives "--xyz" and "--xyz--".
                     boundary_first = Me.StrToByteArray(encoding, "--" & Boundary)
@@ -586,7 +582,7 @@ Public Class UploadModule
 
                     ' Начальные флаги ...............................
                     bufferResized = False
-                    writingfile = False
+                    readFromRequest = False
                     buf_size = 0
                     ReDim Form_Buffer(bufferSize)
 
@@ -608,14 +604,14 @@ Public Class UploadModule
                     f_found_part_start = False
                     f_found_boundary_last = False
 
-                    ' rr holds rr_max + 1 bytes. At most view_max bytes are copied into it per
+                    ' scanBuffer holds scanBufferMax + 1 bytes. At most view_max bytes are copied into it per
                     ' step when the rest does not fit.
                     view_max = 1000
-                    rr_max = 80960
+                    scanBufferMax = 80960
                     ReDim decodedFormBuffer(80960)
                     decodedBufferLen = 0
-                    ReDim rr(rr_max)
-                    rr_end = 0
+                    ReDim scanBuffer(scanBufferMax)
+                    scanBufferEnd = 0
                     searchPos = 0
                     readNext = True
                     file_start = False
@@ -638,9 +634,9 @@ Public Class UploadModule
                     ' Основной цикл - пока другие аргументы не поступят - прочесываем считанный буфер
                     Do While 1 = 1
 
-                        ' Set once rr holds nothing unprocessed, so the next chunk must come from
+                        ' Set once scanBuffer holds nothing unprocessed, so the next chunk must come from
                         ' the request.
-                        If writingfile Then ' Забираем следующую порцию из потока
+                        If readFromRequest Then ' Забираем следующую порцию из потока
                             ' The preloaded array had a different length, so the array is resized
                             ' on the first read only.
                             If Not bufferResized Then
@@ -660,7 +656,7 @@ Public Class UploadModule
                             buf_size = If(bufferSize > 0, request.ReadEntityBody(Form_Buffer, bufferSize), 0)
                             If buf_size = 0 Then Exit Do
                             readNext = True
-                            writingfile = False
+                            readFromRequest = False
 
                             currentPos = currentPos + buf_size
                             bytesDone = bytesDone + buf_size
@@ -673,10 +669,10 @@ Public Class UploadModule
                             ' Example: 2,500,000 bytes in 1250 ms gives 2000 bytes/ms, or
                             ' 2,000,000 B/s. With 6,000,000 bytes left, that is 3 seconds.
                             If elapsed.TotalSeconds >= 1 Then
-                                sec = bytesDone / elapsed.TotalMilliseconds
-                                setBytesPerSecond(bytespersecondkey, sec * 1000)
+                                bytesPerMs = bytesDone / elapsed.TotalMilliseconds
+                                setBytesPerSecond(bytespersecondkey, bytesPerMs * 1000)
 
-                                setSecondsLeft(secondsleftkey, (app.Context.Request.ContentLength - currentPos) / (sec * 1000))
+                                setSecondsLeft(secondsleftkey, (app.Context.Request.ContentLength - currentPos) / (bytesPerMs * 1000))
 
                                 secondsBegin = Date.Now
                                 bytesDone = 0
@@ -685,48 +681,48 @@ Public Class UploadModule
                             readPos = 0
                         End If
 
-                        ' Переносим очередную порцию из Form_Buffer в rr
+                        ' Переносим очередную порцию из Form_Buffer в scanBuffer
                         If readNext Then
                             readNext = False
-                            ' Once rr nears full, only its last 2 * view_max bytes are kept at the
-                            ' front. With rr_end 79500, bytes 77500..79499 move to 0..1999, and
+                            ' Once scanBuffer nears full, only its last 2 * view_max bytes are kept at the
+                            ' front. With scanBufferEnd 79500, bytes 77500..79499 move to 0..1999, and
                             ' saved positions shift down by 77500.
-                            If rr_end >= rr_max - view_max * 2 Then
-                                ' rr заполнен - оставляем в начале только последние байты
-                                Array.Copy(rr, rr_end - view_max * 2, rr, 0, view_max * 2)
-                                Array.Clear(rr, view_max * 2, rr.Length - view_max * 2)
-                                If searchPos > rr_end - view_max * 2 Then
-                                    searchPos = searchPos - (rr_end - view_max * 2)
+                            If scanBufferEnd >= scanBufferMax - view_max * 2 Then
+                                ' scanBuffer заполнен - оставляем в начале только последние байты
+                                Array.Copy(scanBuffer, scanBufferEnd - view_max * 2, scanBuffer, 0, view_max * 2)
+                                Array.Clear(scanBuffer, view_max * 2, scanBuffer.Length - view_max * 2)
+                                If searchPos > scanBufferEnd - view_max * 2 Then
+                                    searchPos = searchPos - (scanBufferEnd - view_max * 2)
                                 Else
                                     searchPos = 0
                                 End If
                                 ' A start that fell in the discarded bytes becomes -1.
-                                If part_start > rr_end - view_max * 2 Then
-                                    part_start = part_start - (rr_end - view_max * 2)
+                                If part_start > scanBufferEnd - view_max * 2 Then
+                                    part_start = part_start - (scanBufferEnd - view_max * 2)
                                 Else
                                     part_start = -1
                                 End If
-                                If data_start > rr_end - view_max * 2 Then
-                                    data_start = data_start - (rr_end - view_max * 2)
+                                If data_start > scanBufferEnd - view_max * 2 Then
+                                    data_start = data_start - (scanBufferEnd - view_max * 2)
                                 Else
                                     data_start = -1
                                 End If
-                                rr_end = view_max * 2
+                                scanBufferEnd = view_max * 2
                             End If
                             ' After the shift above, more than 2 * view_max bytes are free, so a
                             ' view_max copy always fits.
-                            If buf_size - readPos < rr_max - rr_end Then
+                            If buf_size - readPos < scanBufferMax - scanBufferEnd Then
                                 copyCount = buf_size - readPos
                             Else
                                 copyCount = view_max
                             End If
-                            Array.Copy(Form_Buffer, readPos, rr, rr_end, copyCount)
+                            Array.Copy(Form_Buffer, readPos, scanBuffer, scanBufferEnd, copyCount)
                             readPos = readPos + copyCount
                             ' chunk_start..chunk_end marks only the bytes just copied. Body writes
                             ' use this range so each byte is written once.
-                            chunk_start = rr_end
-                            rr_end = rr_end + copyCount
-                            chunk_end = rr_end
+                            chunk_start = scanBufferEnd
+                            scanBufferEnd = scanBufferEnd + copyCount
+                            chunk_end = scanBufferEnd
                         End If
 
                         ' Тут ищем первый Boundary
@@ -735,9 +731,9 @@ Public Class UploadModule
                                 CloseBoundary, _
                                 cntDefis, _
                                 searchPos, _
-                                rr, _
-                                default_boundary, _
-                                rr_end)
+                                scanBuffer, _
+                                closeBoundaryFound, _
+                                scanBufferEnd)
                             If part_start <> -1 Then ' нашли
                                 f_found_boundary_first = True
                                 searchPos = part_start
@@ -748,10 +744,10 @@ Public Class UploadModule
                         If f_found_boundary_first And Not f_found_part_start Then
                             ' The header ends at the first blank line. data_start moves 4 bytes
                             ' past its CRLFCRLF, onto the first body byte. If the blank line is
-                            ' not in rr yet, the search repeats after more bytes arrive.
-                            data_start = Me.InStrB(searchPos, rr, StrToByteArray(encoding, vbCrLf), rr_end)
+                            ' not in scanBuffer yet, the search repeats after more bytes arrive.
+                            data_start = Me.InStrB(searchPos, scanBuffer, StrToByteArray(encoding, vbCrLf), scanBufferEnd)
                             If data_start <> -1 Then
-                                data_start = Me.InStrB(data_start + 1, rr, StrToByteArray(encoding, vbCrLf & vbCrLf), rr_end)
+                                data_start = Me.InStrB(data_start + 1, scanBuffer, StrToByteArray(encoding, vbCrLf & vbCrLf), scanBufferEnd)
                                 If data_start <> -1 Then
                                     f_found_part_start = True
                                     data_start = data_start + 4
@@ -760,7 +756,7 @@ Public Class UploadModule
                             End If
                             If data_start = -1 Then
                                 readNext = True
-                                writingfile = True
+                                readFromRequest = True
                             End If
                         End If
 
@@ -771,10 +767,9 @@ Public Class UploadModule
                             If Not parsingheader Then
                                 ' Заголовок части переписываем в текстовую часть запроса
                                 EnsureCapacity(decodedFormBuffer, decodedBufferLen, data_start - part_start)
-                                Array.Copy(rr, part_start, decodedFormBuffer, decodedBufferLen, data_start - part_start)
+                                Array.Copy(scanBuffer, part_start, decodedFormBuffer, decodedBufferLen, data_start - part_start)
                                 decodedBufferLen = decodedBufferLen + (data_start - part_start)
-                                header = New PartHeader
-                                header = GetPartHeader(encoding, rr, part_start, data_start)
+                                header = GetPartHeader(encoding, scanBuffer, part_start, data_start)
                                 If Not header._partFilename Is Nothing Then
                                     ' Файл - пишем во временный файл
                                     uploadedFile = New File
@@ -793,7 +788,7 @@ Public Class UploadModule
                                     writer.BaseStream.Position = 0
                                     ' Writes up to the chunk end. If the delimiter is in this
                                     ' chunk, the overshoot is trimmed below.
-                                    writer.Write(rr, data_start, chunk_end - data_start)
+                                    writer.Write(scanBuffer, data_start, chunk_end - data_start)
                                     headerParsed = True
                                     ' 14 is the byte length of "file in temp" & vbCrLf in
                                     ' encodings with one byte per character, such as UTF-8 for
@@ -804,7 +799,7 @@ Public Class UploadModule
                                 ElseIf Not header._partName Is Nothing Then
                                     ' Текстовое поле - в текстовую часть запроса
                                     EnsureCapacity(decodedFormBuffer, decodedBufferLen, chunk_end - data_start)
-                                    Array.Copy(rr, data_start, decodedFormBuffer, decodedBufferLen, chunk_end - data_start)
+                                    Array.Copy(scanBuffer, data_start, decodedFormBuffer, decodedBufferLen, chunk_end - data_start)
                                     decodedBufferLen = decodedBufferLen + (chunk_end - data_start)
                                     headerParsed = True
                                 End If
@@ -815,9 +810,9 @@ Public Class UploadModule
                                 CloseBoundary, _
                                 cntDefis, _
                                 searchPos, _
-                                rr, _
-                                default_boundary, _
-                                rr_end)
+                                scanBuffer, _
+                                closeBoundaryFound, _
+                                scanBufferEnd)
                             If file_end <> -1 Then ' Нашли
                                 ' The header was handled in this step, so the data went up to
                                 ' chunk_end. For files, the delimiter and the CRLF before it are
@@ -833,11 +828,11 @@ Public Class UploadModule
                                     End If
                                 ElseIf file_end > chunk_start Then
                                     If Not header._partFilename Is Nothing Then
-                                        writer.Write(rr, chunk_start, file_end - chunk_start)
+                                        writer.Write(scanBuffer, chunk_start, file_end - chunk_start)
                                         writer.BaseStream.SetLength(writer.BaseStream.Length - 2)
                                     Else
                                         EnsureCapacity(decodedFormBuffer, decodedBufferLen, file_end - chunk_start)
-                                        Array.Copy(rr, chunk_start, decodedFormBuffer, decodedBufferLen, file_end - chunk_start)
+                                        Array.Copy(scanBuffer, chunk_start, decodedFormBuffer, decodedBufferLen, file_end - chunk_start)
                                         decodedBufferLen = decodedBufferLen + (file_end - chunk_start)
                                     End If
                                 ElseIf Not header._partFilename Is Nothing Then
@@ -850,7 +845,7 @@ Public Class UploadModule
                                 If Not header._partFilename Is Nothing Then
                                     ' Закрываем файл и добавляем его в список загруженных
                                     uploadedFile.ContentLength = writer.BaseStream.Length
-                                    app.Application(NewGuid).Add(uploadedFile)
+                                    app.Application(fileslistkey).Add(uploadedFile)
                                     writer.Close()
                                     stream.Close()
                                 End If
@@ -864,26 +859,26 @@ Public Class UploadModule
                                 ' written from data_start, so the chunk is not appended twice.
                                 If Not headerParsed And parsingheader Then
                                     If Not header._partFilename Is Nothing Then
-                                        writer.Write(rr, chunk_start, chunk_end - chunk_start)
+                                        writer.Write(scanBuffer, chunk_start, chunk_end - chunk_start)
                                     Else
                                         EnsureCapacity(decodedFormBuffer, decodedBufferLen, chunk_end - chunk_start)
-                                        Array.Copy(rr, chunk_start, decodedFormBuffer, decodedBufferLen, chunk_end - chunk_start)
+                                        Array.Copy(scanBuffer, chunk_start, decodedFormBuffer, decodedBufferLen, chunk_end - chunk_start)
                                         decodedBufferLen = decodedBufferLen + (chunk_end - chunk_start)
                                     End If
                                 End If
                                 readNext = True
-                                writingfile = True
+                                readFromRequest = True
                             End If
                         Else
-                            writingfile = True
+                            readFromRequest = True
                         End If
 
                         ' Marks only the step in which a header was handled.
                         headerParsed = False
 
                         ' В Form_Buffer еще остались данные - сначала обрабатываем их
-                        If writingfile And buf_size - readPos > 0 Then
-                            writingfile = False
+                        If readFromRequest And buf_size - readPos > 0 Then
+                            readFromRequest = False
                         End If
 
                         ' A delimiter may be cut off within boundary length + 2 bytes of the chunk
@@ -893,7 +888,7 @@ Public Class UploadModule
                         End If
 
                         ' Найден завершающий Boundary - запрос закончен
-                        If default_boundary Then
+                        If closeBoundaryFound Then
                             EnsureCapacity(decodedFormBuffer, decodedBufferLen, CloseBoundary.Length + 2)
                             Array.Copy(CloseBoundary, 0, decodedFormBuffer, decodedBufferLen, CloseBoundary.Length)
                             decodedBufferLen = decodedBufferLen + CloseBoundary.Length
@@ -972,19 +967,19 @@ Public Class UploadModule
 
         ' Walks base types to ISAPIWorkerRequest. Under a host without it in the chain (Mono), the
         ' text parts become the input stream that Request.Form reads.
-        Dim fields As System.Type = request.[GetType]
-        While Not fields Is Nothing AndAlso Not (String.Compare(fields.FullName, "System.Web.Hosting.ISAPIWorkerRequest", True) = 0)
-            fields = fields.BaseType
+        Dim workerType As System.Type = request.[GetType]
+        While Not workerType Is Nothing AndAlso Not (String.Compare(workerType.FullName, "System.Web.Hosting.ISAPIWorkerRequest", True) = 0)
+            workerType = workerType.BaseType
         End While
 
-        If Not fields Is Nothing Then
+        If Not workerType Is Nothing Then
             ' These non-public field names must exist in the running framework, since GetField
             ' returns Nothing for an unknown name. The whole array length is used as the body
             ' length.
-            fields.GetField("_contentAvailLength", flags).SetValue(request, textParts.Length)
-            fields.GetField("_contentTotalLength", flags).SetValue(request, textParts.Length)
-            fields.GetField("_preloadedContent", flags).SetValue(request, textParts)
-            fields.GetField("_preloadedContentRead", flags).SetValue(request, True)
+            workerType.GetField("_contentAvailLength", flags).SetValue(request, textParts.Length)
+            workerType.GetField("_contentTotalLength", flags).SetValue(request, textParts.Length)
+            workerType.GetField("_preloadedContent", flags).SetValue(request, textParts)
+            workerType.GetField("_preloadedContentRead", flags).SetValue(request, True)
         Else
             ' Mono's multipart reader calls GetBuffer, so the buffer is left visible.
             Dim httpRequest As System.Web.HttpRequest = System.Web.HttpContext.Current.Request

@@ -9,7 +9,6 @@ Imports System.Web.UI.HtmlControls
 Imports System.IO
 Imports System.DirectoryServices
 Imports System.DirectoryServices.ActiveDirectory
-Imports JaltaTro.FileUpload.FileUploadControl
 
 Partial Public Class cut
     Inherits System.Web.UI.Page
