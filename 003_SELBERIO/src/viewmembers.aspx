@@ -1,4 +1,4 @@
-<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.viewmemebrs" %>
+<%@ Page Language="vb" AutoEventWireup="false" Inherits="SELBERIO.viewmembers" %>
 <html>
 <head><title>Members</title></head>
 <body>

@@ -17,7 +17,7 @@ Imports dznet
 ''' shows the group's members in the grid. Membership is stored as a pipe-delimited id string in the
 ''' group row's "users" column.
 ''' </summary>
-Public Class viewmemebrs
+Public Class viewmembers
     Inherits System.Web.UI.Page
 
 #Region " Web Form Designer Generated Code "
