@@ -8,7 +8,7 @@ Imports System.Web.SessionState
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
-Imports dznet
+Imports dzlib.CDZIPLib
 
 ''' <summary>
 ''' A blank page that only sends headers stopping the browser from caching it.

@@ -3,7 +3,7 @@ Imports System.Web.UI
 Imports System.DirectoryServices
 Imports System.Text
 Imports System.Web.Mail
-Imports dznet
+Imports dzlib.CDZIPLib
 
 
 Public Class Savefile

@@ -1,5 +1,5 @@
 Imports System.Web.UI
-Imports dznet
+Imports dzlib.CDZIPLib
 
 
 Public Class sort

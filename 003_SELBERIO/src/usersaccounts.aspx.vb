@@ -3,7 +3,6 @@ Imports System.Web.UI
 Imports System.Web.UI.HtmlControls
 Imports System.Data
 Imports System.Web.Mail
-Imports dzhelpers.DateHelper
 Imports System.IO
 
 Public Class usersaccounts

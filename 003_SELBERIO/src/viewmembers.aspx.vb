@@ -10,7 +10,7 @@ Imports System.Web.SessionState
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
-Imports dznet
+Imports dzlib.CDZIPLib
 
 ''' <summary>
 ''' Lists the users outside the group named by the "name" query string in a dropdown for adding, and
