@@ -46,16 +46,14 @@ Public Class ADCOMInfo
 
             Case "GETGROUPSOFTHEUSER"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_GROUPS_OF_THE_USER, sDomain, sUser)
-                    Session("SK_AD_COM_RETVAL") = tmp
+                    Session("SK_AD_COM_RETVAL") = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_GROUPS_OF_THE_USER, sDomain, sUser)
                 Catch ex As Exception
                     Session("SK_AD_COM_RETERROR") = "Can't get group membership of user " & sUser & " using HTTPCommanderADSI COM. Error: " & ex.Message
                 End Try
 
             Case "GETHOMEDIR"
                 Try
-                    Dim tmp = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, sDomain, sUser)
-                    Session("SK_AD_COM_RETVAL") = tmp
+                    Session("SK_AD_COM_RETVAL") = objCOM.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, sDomain, sUser)
                 Catch ex As Exception
                     Session("SK_AD_COM_RETERROR") = "Can't get home dir of user " & sUser & " using HTTPCommanderADSI COM. Error: " & ex.Message
                 End Try

@@ -485,8 +485,7 @@ Public Class StartPage
         Next
         If UserNode IsNot Nothing Then
             Try
-                Dim var As String = UserNode("data").InnerText
-                Dim Arr() As String = var.Split("|")
+                Dim Arr() As String = UserNode("data").InnerText.Split("|")
                 Dim i As Integer, ar As String
                 For i = 0 To Arr.Length - 1
                     If (i Mod 2) = 0 Then

@@ -34,9 +34,7 @@ Public Class Upload
         Response.Expires = -1
         Response.CacheControl = "No-cache"
 
-        Dim ArrText As Object = Session("SK_LANGUAGE")
-
-        ArrText.SetPage("UPLOAD")
+        Session("SK_LANGUAGE").SetPage("UPLOAD")
 
         ' GET MODE
         FTPMode = IIf(Request.QueryString("ftpmode") = "yes", True, False)

@@ -165,8 +165,8 @@ Public Class AddProperties
         Session("SK_LANGUAGE").SetPage("ADDPROPERTIES")
         SetButton.Text = " " & Session("SK_LANGUAGE").GetText("SET_PROPERTIES") & " "
         If Not (Page.IsPostBack) Then
-            If CType(Request.QueryString.Item("fileorfolder"), String) <> "" Then
-                Dim propertiesFileName As String = Session("SK_ROOT") & Session("SK_DIR") & SlForDir(CType(Session("SK_DIR"), String)) & CType(Request.QueryString.Item("fileorfolder"), String)
+            If Request.QueryString.Item("fileorfolder") <> "" Then
+                Dim propertiesFileName As String = Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & Request.QueryString.Item("fileorfolder")
                 If Not IsInsideRoot(CType(Session("SK_ROOT"), String), propertiesFileName) Then Exit Sub
                 Session("SK_PROPERTIES_FILE_NAME") = propertiesFileName
             End If

@@ -58,7 +58,7 @@ Public Class adminpanel
             ' case.
             Return UCase(Password) = UCase(ADMINPASSWORD)
         End If
-        Return String.Equals(CStr(Password), CStr(ADMINPASSWORD))
+        Return String.Equals(CStr(Password), ADMINPASSWORD)
     End Function
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load

@@ -90,7 +90,7 @@ Public Class createnewzip
          zip.NoDirectoryNamesFlag = True
          ' All options must be set before this action, and ErrorCode is read after it.
          zip.ActionDZ = dzlib.CDZIPLib.CDZipNET.DZACTION.DZACTION_ADD
-         Session("SK_ERROR_MESSAGE") = Main.ZipErrorMessage(CInt(zip.ErrorCode))
+         Session("SK_ERROR_MESSAGE") = Main.ZipErrorMessage(zip.ErrorCode)
          If Session("SK_ERROR_MESSAGE") = "" AndAlso Request.QueryString("dontsavefilename") = "" Then Session("SK_ZIP_NAME") = sZipName
          ' The temporary folder is removed whatever the zip result; a failed delete is ignored so it
          ' cannot replace the zip error.

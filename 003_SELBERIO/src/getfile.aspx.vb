@@ -38,8 +38,7 @@ Public Class getfile
                 Dim childnodes As System.Xml.XmlNodeList
                 childnodes = element.ChildNodes
                 For Each currentchildnode As XmlNode In childnodes
-                    Dim LNm As String = currentchildnode.LocalName
-                    Select Case LNm
+                    Select Case currentchildnode.LocalName
                         Case "MIMEname" : CurrentMIME = currentchildnode.InnerText
                         Case "ext" : strExtensions = Split(currentchildnode.InnerText, ";")
                     End Select

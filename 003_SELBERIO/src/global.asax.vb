@@ -47,7 +47,7 @@ Public Class [Global]
         Dim oNodeCur As System.Xml.XmlNode
         Dim i As Integer
         Dim adcol As XmlNodeList, adcol2 As XmlNodeList
-        Dim oFi As XmlNode, oFi2 As XmlNode
+        Dim oFi As XmlNode
         ' Any failure while reading settings, such as a non-numeric value given to CInt or
         ' CLng, is rethrown as one SystemException, and application start fails.
         Try

@@ -188,7 +188,7 @@ Public Module Main
             Dim Name As String = CurSet.Name
             Dim Value As String
             If (Not CurSet.Value Is Nothing) Then
-                Value = CType(CurSet.Value, String)
+                Value = CurSet.Value
             Else
                 Value = ""
             End If
@@ -263,10 +263,8 @@ Public Module Main
         End Try
         Try
             Dim dirs() As String
-            Dim di As System.IO.DirectoryInfo
             dirs = System.IO.Directory.GetDirectories(path)
             For Each dirwhole In dirs
-                di = New System.IO.DirectoryInfo(dirwhole)
                 ' Recurses into each subfolder, so the whole tree below path is summed.
                 GetItemSize += GetItemSize(path & "\" & GetName(dirwhole))
             Next
@@ -583,15 +581,13 @@ Public Module Main
             Return (str)
         End If
         Dim i As Integer
-        Dim len2 As Integer
         For i = 0 To CType(len / partlength - 1, Integer)
             ' Stops before the final piece, whether full or short, so it is appended below without
             ' a delimiter.
             If (i * partlength + partlength >= len) Then
                 Exit For
             End If
-            len2 = partlength
-            PartsString = PartsString & str.Substring(i * partlength, len2) & delimeter
+            PartsString = PartsString & str.Substring(i * partlength, partlength) & delimeter
         Next
         PartsString = PartsString + str.Substring(i * partlength, len - i * partlength)
     End Function
@@ -1010,15 +1006,15 @@ Public Module Main
         Public Property Value() As Object
             Get
                 If _String IsNot Nothing Then
-                    Return CType(_String, String)
+                    Return _String
                 End If
                 If _Date <> CType(Nothing, Date) Then
-                    Return CType(_Date, DateTime)
+                    Return _Date
                 End If
                 If _Int <> Nothing Then
-                    Return CType(_Int, Long)
+                    Return _Int
                 End If
-                Return CType(Nothing, Object)
+                Return Nothing
             End Get
             Set(ByVal value As Object)
 

@@ -219,7 +219,7 @@ Public Class usersaccounts
         For i = 0 To ds.Tables("user").Rows.Count - 1
             'safe comparing with not case safe names
             curr = ds.Tables("user").Rows(i)
-            If (Ucase(curr("name")) = Ucase(qname)) And (curr("id") <> CType(e.Item, TableRow).Cells(0).Text) Then
+            If (Ucase(curr("name")) = Ucase(qname)) And (curr("id") <> e.Item.Cells(0).Text) Then
                 lblinfo.Text = "User '" + qname + "' already exist! "
                 Return
             End If
@@ -227,7 +227,7 @@ Public Class usersaccounts
 
         For i = 0 To ds.Tables("user").Rows.Count - 1
             curr = ds.Tables("user").Rows(i)
-            If curr("id") = CType(e.Item, TableRow).Cells(0).Text Then
+            If curr("id") = e.Item.Cells(0).Text Then
 
                 ' Update in dataset, but not uploaded to file
                 ' ------------------
@@ -274,7 +274,7 @@ Public Class usersaccounts
 
             cur = ds.Tables("user").Rows(i)
 
-            If cur("id") = CType(e.Item, TableRow).Cells(0).Text Then
+            If cur("id") = e.Item.Cells(0).Text Then
 
                 For k = 0 To ds.Tables("group").Rows.Count - 1
                     curg = ds.Tables("group").Rows(k)
