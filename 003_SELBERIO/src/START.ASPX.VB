@@ -100,7 +100,7 @@ Public Class StartPage
         Dim IsShortcutPath As Boolean
         Dim HaveGroups As Boolean
         '=============================================
-        Dim FoundAllAccessableFolders As Boolean 'found all accessable folders
+        Dim IsOwnFolder As Boolean 'the user's own folder (%USERNAME%, %HOME%), listed first
         Dim Folders() As folder
         Dim originalPath As String
         SyncLock Sessions
@@ -128,7 +128,7 @@ Public Class StartPage
                 Exit Sub
             End If
         End If
-        FoundAllAccessableFolders = False
+        IsOwnFolder = False
         DirectAccess = DirectAccessType.DonUseDirectAccess
 
         DirectIndex = -1
@@ -281,22 +281,22 @@ Public Class StartPage
                                 End If
                             Next
                         End If
-                        If AccessFolderLocation(i).ToUpper.LastIndexOf("%USERNAME%") <> -1 Then FoundAllAccessableFolders = True
+                        If AccessFolderLocation(i).ToUpper.LastIndexOf("%USERNAME%") <> -1 Then IsOwnFolder = True
                         If (String.Compare(AccessFolderLocation(i).ToUpper, "%HOME%", True) = 0) AndAlso (ISADVERSION) Then
                             'we must get home directory for the specified user from the active directory
-                            Dim GetNewHomePaths As String
+                            Dim NewHomePath As String
                             Dim mesg As String = ""
                             If String.Compare(GET_AD_INFO_TYPE, "GARMETIX_COM", True) = 0 Then
                                 MyBase.Server.Execute("ADCOMInfo.aspx?command=GETHOMEDIR&domain=" & MyBase.Server.UrlEncode(Domain) & "&user=" & MyBase.Server.UrlEncode(UserName))
                                 mesg = Session("SK_AD_COM_RETERROR")
                                 If mesg = "" Then
-                                    GetNewHomePaths = Session("SK_AD_COM_RETVAL")
+                                    NewHomePath = Session("SK_AD_COM_RETVAL")
                                 End If
                             Else
-                                GetNewHomePaths = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, Domain, UserName, mesg)
+                                NewHomePath = garmeTix.ADGetInfo(garmeTix.ADSIOperationType.GET_HOME_DIR, Domain, UserName, mesg)
                             End If
-                            AccessFolderLocation(i) = GetNewHomePaths
-                            FoundAllAccessableFolders = True
+                            AccessFolderLocation(i) = NewHomePath
+                            IsOwnFolder = True
                         End If
                         AccessFolderLocation(i) = AccessFolderLocation(i).ToUpper.Replace("%USERNAME%", UserName)
                         If AccessFolderLocation(i).Trim <> "" Then
@@ -331,8 +331,8 @@ Public Class StartPage
                                 End Try
                             End If
 
-                            Addfolder(NewFolder, FoundAllAccessableFolders)
-                            FoundAllAccessableFolders = False
+                            Addfolder(NewFolder, IsOwnFolder)
+                            IsOwnFolder = False
                         End If
                     Next
                 End If
@@ -521,14 +521,14 @@ Public Class StartPage
     End Function
     Private Function ViewStr()
         Dim MimeType As XmlNode, sExtension As String, sMIMEname As String
-        Dim Nethods() As String = Request.AcceptTypes
-        Dim SelectSingleNode As XmlNodeList
+        Dim AcceptTypes() As String = Request.AcceptTypes
+        Dim ChildNodes As XmlNodeList
         Dim childNode As XmlNode
         Dim SStr As Object = ";HTM;HTML;JPG;JPEG;GIF;BMP;"
         For Each MimeType In MIMETYPESXMLLIST
-            SelectSingleNode = MimeType.ChildNodes
+            ChildNodes = MimeType.ChildNodes
 
-            For Each childNode In SelectSingleNode
+            For Each childNode In ChildNodes
                 Select Case childNode.LocalName
                     Case "MIMEname"
                         sMIMEname = childNode.InnerText
@@ -536,7 +536,7 @@ Public Class StartPage
                         sExtension = childNode.InnerText
                 End Select
             Next
-            If System.Array.IndexOf(Nethods, sMIMEname) <> -1 Then
+            If System.Array.IndexOf(AcceptTypes, sMIMEname) <> -1 Then
                 SStr &= sExtension & ";"
             End If
         Next

@@ -32,7 +32,7 @@ Public Class AddProperties
         Dim Streams As NTFS.FileStreams = New NTFS.FileStreams(Session("SK_PROPERTIES_FILE_NAME"))
         Dim u As New System.Text.UTF8Encoding
         Dim siname As String
-        Dim BufferSize As Integer = 380
+        Dim InputWidth As Integer = 380
         Dim StreamsHash As New Collection
         Dim value As String = ""
         If Streams.Count > 0 Then
@@ -65,7 +65,7 @@ Public Class AddProperties
                         End Try
                         If d.Name = "CUSTOM" Then
                             output.Text &= "<font class=""subactionsfont""><LI>" & Session("SK_LANGUAGE").GetText("NEW_PROPERTY_NAME") & ":</font>"
-                            output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(BufferSize) + """ name=""name_" + d.Name + """ type=""text"" value="""" size=""50""><BR>"
+                            output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(InputWidth) + """ name=""name_" + d.Name + """ type=""text"" value="""" size=""50""><BR>"
                             output.Text &= "<font class=""subactionsfont"" style=""margin-left:15px;"">" & Session("SK_LANGUAGE").GetText("NEW_PROPERTY_VALUE") & ":</font>"
                         Else
                             output.Text += "<font class=""subactionsfont""><LI>" + d.Name + ":</font>"
@@ -78,9 +78,9 @@ Public Class AddProperties
                         End If
                         Select Case d.Type.ToUpper
                             Case "STRING"
-                                output.Text += "<BR><input class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(value) + """ size=""50"" " + MaxLength + ">"
+                                output.Text += "<BR><input class=""XPinput""  style=""width:" + CStr(InputWidth) + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(value) + """ size=""50"" " + MaxLength + ">"
                             Case "MULTILINESTRING"
-                                output.Text += "<BR><textarea class=""XPinput""  style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """ " + MaxLength + " cols=""38"" rows=""3"">" + Server.HtmlEncode(value) + "</textarea>"
+                                output.Text += "<BR><textarea class=""XPinput""  style=""width:" + CStr(InputWidth) + """ name=""inp_" + d.Name + """ " + MaxLength + " cols=""38"" rows=""3"">" + Server.HtmlEncode(value) + "</textarea>"
                             Case "CHECKBOX"
                                 Dim c As String = CStr(IIf(StrToBln(value), " checked ", ""))
                                 output.Text += "<input class=""XPinputNoBorders"" " + c + " name=""inp_" + d.Name + """ type=""checkbox"" value=""1"">"
@@ -100,7 +100,7 @@ Public Class AddProperties
                                 Next
                             Case "LISTBOX"
                                 Dim ind As Integer = 0
-                                output.Text += "<BR><select class=""XPinput"" style=""width:" + CStr(BufferSize) + """ name=""inp_" + d.Name + """>"
+                                output.Text += "<BR><select class=""XPinput"" style=""width:" + CStr(InputWidth) + """ name=""inp_" + d.Name + """>"
                                 Dim v As String
                                 For Each v In d.Items
                                     Dim c As String
@@ -120,9 +120,9 @@ Public Class AddProperties
                                         def_value = v
                                     End If
                                 Next
-                                output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(BufferSize) + """ id=""inp_" + d.Name + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(def_value) + """ size=""50"" " + MaxLength + ">"
+                                output.Text += "<BR><input class=""XPinput"" style=""width:" + CStr(InputWidth) + """ id=""inp_" + d.Name + """ name=""inp_" + d.Name + """ type=""text"" value=""" + Server.HtmlEncode(def_value) + """ size=""50"" " + MaxLength + ">"
                                 Dim ind As Integer = 0
-                                output.Text += "<BR><select class=""XPinput"" style=""width:" + CStr(BufferSize) + """  onchange=""ComboChange('" + d.Name + "');return true;"" id=""inp_" + d.Name + "lst"" name=""inp_" + d.Name + "lst"">"
+                                output.Text += "<BR><select class=""XPinput"" style=""width:" + CStr(InputWidth) + """  onchange=""ComboChange('" + d.Name + "');return true;"" id=""inp_" + d.Name + "lst"" name=""inp_" + d.Name + "lst"">"
                                 For Each v As String In d.Items
                                     output.Text &= "<option " & IIf(String.Compare(def_value, v, True) = 0, "selected", "") & " value=""" & ind & """>" & v & "</option><br>"
                                 Next

@@ -30,7 +30,7 @@ Public Class addtozip
         Dim TotalSize As Double
         Dim i As Integer
 
-        Dim StrString As String
+        Dim StrItemList As String
 
         Dim ZipName As String
         Dim DirName As String
@@ -38,7 +38,7 @@ Public Class addtozip
         Dim ZipRecurse As Boolean
 
         Dim StrForZip As String
-        Dim TotalMb As Double
+        Dim RootSize As Double
         'start
         If Session("SK_ROOT") = "" Then
             ' Redirect ends the request, so nothing below runs without a root folder.
@@ -64,7 +64,7 @@ Public Class addtozip
                     Try
                         ' Root size is measured once. Each selected item is then added to
                         ' TotalSize.
-                        TotalMb = GetItemSize(Session("SK_ROOT"))
+                        RootSize = GetItemSize(Session("SK_ROOT"))
                     Catch Ex As Exception
                         Session("SK_ERROR_MESSAGE") &= Session("SK_LANGUAGE").GetText("COMMON", "CANT_GET_SIZE_OF_ROOT") & Session("SK_LANGUAGE").GetText("COMMON", "ERROR_DESCRIPTION") & Ex.Message
                         Response.Redirect("list.aspx")
@@ -107,7 +107,7 @@ Public Class addtozip
                             ' For a folder, the current folder is searched recursively.
                             ' IncludeFollowing limits the result to DirName\*.*, so entries keep
                             ' the folder name as their path.
-                            StrString = """" & Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & "*.*"""
+                            StrItemList = """" & Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & "*.*"""
                             StrForZip = """" + DirName + "\*.*"""
 
                             ZipRecurse = True
@@ -116,13 +116,13 @@ Public Class addtozip
                             If Session("SK_CURRENT_FOLDER").Quota <> 0 Then
                                 TotalSize += GetItemSize(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & DirName)
                             End If
-                            StrString = """" & Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & DirName & """"
+                            StrItemList = """" & Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & DirName & """"
                         End If
 
                         ' Quota 0 means no limit. Example: root 80, quota 100, items of 15 and
                         ' then 10: 95 is added, 105 stops the loop. Items already added stay in
                         ' the zip.
-                        If Session("SK_CURRENT_FOLDER").Quota = 0 Or Not Session("SK_CURRENT_FOLDER").Quota = 0 And TotalMb + TotalSize < Session("SK_CURRENT_FOLDER").Quota Then
+                        If Session("SK_CURRENT_FOLDER").Quota = 0 Or Not Session("SK_CURRENT_FOLDER").Quota = 0 And RootSize + TotalSize < Session("SK_CURRENT_FOLDER").Quota Then
 
 
                             If ZipRecurse Then
@@ -134,7 +134,7 @@ Public Class addtozip
                                 zip.IncludeOnlyFollowingFlag = False
                                 zip.IncludeFollowing = ""
                             End If
-                            zip.ItemList = StrString
+                            zip.ItemList = StrItemList
                             zip.RecurseFlag = ZipRecurse
                             zip.ActionDZ = CDZipNET.DZACTION.ACTION_ADD
                             ' ErrorCode is read straight after each add, so every item's error is

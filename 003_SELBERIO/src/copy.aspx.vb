@@ -40,10 +40,10 @@ Public Class copy
             Session("SK_ITEMS_IN_BUFFER").Clear()
             While (Request.Form("id" + CStr(i)) <> "")
                 If Request.Form("id" + CStr(i)) = "1" Then
-                    Dim DIRNAME As String = DeleteDangerouseRoots(Request.Form("i" + CStr(i)))
+                    Dim ITEMNAME As String = DeleteDangerouseRoots(Request.Form("i" + CStr(i)))
                     ' Full paths are stored, so the marks stay valid after the user changes
                     ' folder.
-                    Session("SK_ITEMS_IN_BUFFER").Add(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & DIRNAME)
+                    Session("SK_ITEMS_IN_BUFFER").Add(Session("SK_ROOT") & Session("SK_DIR") & SlForDir(Session("SK_DIR")) & ITEMNAME)
 
 
                 End If

@@ -44,12 +44,11 @@ Public Class createnewzip
       Dim fs As FileStream
       Dim info As [Byte]()
 
-      Dim Quota As Double
+      Dim UsedSize As Double
       If Session("SK_CURRENT_FOLDER").Quota <> 0 Then
          Try
-            ' Quota holds the used size of the whole root, not the limit, and is measured only
-            ' when a limit exists.
-            Quota = Main.GetItemSize(Session("SK_ROOT"))
+            ' The whole root's used size is measured only when a limit exists.
+            UsedSize = Main.GetItemSize(Session("SK_ROOT"))
          Catch exp As Exception
             Session("SK_ERROR_MESSAGE") = Session("SK_LANGUAGE").GetText("COMMON", "CANT_GET_SIZE_OF_ROOT") & Session("SK_LANGUAGE").GetText("COMMON", "ERROR_DESCRIPTION") & exp.Message
             Response.Redirect("list.aspx")
@@ -59,7 +58,7 @@ Public Class createnewzip
 
       ' Zero means no limit; otherwise used space plus 194 must stay below it, so 900 used under
       ' 1000 gives 1094 and is refused.
-      If Session("SK_CURRENT_FOLDER").Quota = 0 Or (Session("SK_CURRENT_FOLDER").Quota <> 0 And Quota + 194 < Session("SK_CURRENT_FOLDER").Quota) Then
+      If Session("SK_CURRENT_FOLDER").Quota = 0 Or (Session("SK_CURRENT_FOLDER").Quota <> 0 And UsedSize + 194 < Session("SK_CURRENT_FOLDER").Quota) Then
          sZipName = Session("SK_ROOT") & Session("SK_DIR") & Main.SlForDir(Session("SK_DIR")) & Main.DeleteDangerouseRoots(Request.Form("zipname"))
          ' The archive's first entry is written in a folder of this session's under TEMPDIR, so
          ' that a user's own first.txt in the current folder is left alone.

@@ -39,52 +39,52 @@ Public Class extractcontent
 
         Dim ItemSize As Double
         Dim Count As Integer
-        Dim ResetFolderSize As Boolean
+        Dim DeleteMode As Boolean
         Dim i As Integer
         Dim hsItemCount As Integer
-        Dim Result As CDUnZipNET
-        Dim ZipResult As CDZipNET
+        Dim unzip As CDUnZipNET
+        Dim zip As CDZipNET
         Dim RootSize As Double
         Dim FoundUnuploaded As Boolean = False
 
         ItemSize = 0
-        ResetFolderSize = False
+        DeleteMode = False
 
-        Result = New CDUnZipNET
+        unzip = New CDUnZipNET
         If Not System.IO.File.Exists(Session("SK_ZIP_CONTENT_PATH") & Session("SK_ZIP_CONTENT_FILE")) Then
             Session("SK_ERROR_MESSAGE") = "File Not found."
             Response.Redirect("viewzipcontent.aspx")
         End If
-        Result.ZIPFile = Session("SK_ZIP_CONTENT_PATH") & Session("SK_ZIP_CONTENT_FILE")
+        unzip.ZIPFile = Session("SK_ZIP_CONTENT_PATH") & Session("SK_ZIP_CONTENT_FILE")
         If Request.Form("overwrite") = "1" Then
-            Result.OverwriteFlag = True
+            unzip.OverwriteFlag = True
             ' The added unzip option is used only when the folder allows setting attributes.
             If Session("SK_CURRENT_FOLDER").CanSetAttrib Then
-                Result.UnzipSubOptions += 1
+                unzip.UnzipSubOptions += 1
             End If
         Else
-            Result.OverwriteFlag = False
+            unzip.OverwriteFlag = False
         End If
-        Result.Destination = Session("SK_ROOT") & Session("SK_DIR")
-        Result.RecurseFlag = True
-        Result.WaitSeconds = 30
+        unzip.Destination = Session("SK_ROOT") & Session("SK_DIR")
+        unzip.RecurseFlag = True
+        unzip.WaitSeconds = 30
 
-        Result.QuietFlag = True
-        Result.AllQuiet = True
-        Result.NoDirectoryItemsFlag = False
-        Result.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_COUNTALLZIPMEMBERS
-        Count = Result.ReturnCount
-        Session("SK_ERROR_MESSAGE") = Main.UnZipErrorMessage(Result.ErrorCode)
+        unzip.QuietFlag = True
+        unzip.AllQuiet = True
+        unzip.NoDirectoryItemsFlag = False
+        unzip.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_COUNTALLZIPMEMBERS
+        Count = unzip.ReturnCount
+        Session("SK_ERROR_MESSAGE") = Main.UnZipErrorMessage(unzip.ErrorCode)
         If Session("SK_ERROR_MESSAGE") <> "" Then
             Response.Redirect("viewzipcontent.aspx")
         End If
         If Request.QueryString("delete") <> "" Then
-            ZipResult = New CDZipNET
-            ZipResult.ZIPFile = Session("SK_ZIP_CONTENT_PATH") & Session("SK_ZIP_CONTENT_FILE")
-            ResetFolderSize = True
+            zip = New CDZipNET
+            zip.ZIPFile = Session("SK_ZIP_CONTENT_PATH") & Session("SK_ZIP_CONTENT_FILE")
+            DeleteMode = True
         End If
 
-        If Not ResetFolderSize Then
+        If Not DeleteMode Then
             If Session("SK_CURRENT_FOLDER").Quota <> 0 Then
                 Try
                     RootSize = Main.GetItemSize(Session("SK_ROOT"))
@@ -95,10 +95,10 @@ Public Class extractcontent
                 ' Checkbox h1 matches archive index 0.
                 For i = 0 To Count - 1
                     If Request.Form("h" & (i + 1)) = "1" Then
-                        Result.UnZIPIndex = i
-                        Result.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_GETINDEXEDZIPINFO
-                        ItemSize = ItemSize + Result.zi_oSize
-                        Session("SK_ERROR_MESSAGE") = Main.UnZipErrorMessage(Result.ErrorCode)
+                        unzip.UnZIPIndex = i
+                        unzip.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_GETINDEXEDZIPINFO
+                        ItemSize = ItemSize + unzip.zi_oSize
+                        Session("SK_ERROR_MESSAGE") = Main.UnZipErrorMessage(unzip.ErrorCode)
                         If Session("SK_ERROR_MESSAGE") <> "" Then
                             Response.Redirect("viewzipcontent.aspx")
                         End If
@@ -110,7 +110,7 @@ Public Class extractcontent
         ' A quota of 0 means no limit, and delete mode skips the check because it adds nothing.
         ' The total must stay strictly below the quota: with root 900, chosen 50 and 80, and quota
         ' 1000, the total is 1030 and the extraction is refused.
-        If ResetFolderSize Or (Session("SK_CURRENT_FOLDER").Quota = 0) Or (Not (Session("SK_CURRENT_FOLDER").Quota = 0) And (RootSize + ItemSize < Session("SK_CURRENT_FOLDER").Quota)) Then
+        If DeleteMode Or (Session("SK_CURRENT_FOLDER").Quota = 0) Or (Not (Session("SK_CURRENT_FOLDER").Quota = 0) And (RootSize + ItemSize < Session("SK_CURRENT_FOLDER").Quota)) Then
             i = 0
             hsItemCount = 1
             Dim tempCount As Integer = Count
@@ -120,25 +120,25 @@ Public Class extractcontent
             ' was 2 is read at index 0.
             While i < Count
                 If Request.Form("h" & hsItemCount) = "1" Then
-                    Result.UnZIPIndex = i
-                    Result.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_GETINDEXEDZIPINFO
-                    If Not ResetFolderSize Then
+                    unzip.UnZIPIndex = i
+                    unzip.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_GETINDEXEDZIPINFO
+                    If Not DeleteMode Then
                         ' Entries with blocked types are skipped, and one message is shown after
                         ' the loop.
-                        If Main.IsUnuploaded(Result.zi_FileName, Session("SK_CURRENT_FOLDER").Unuploaded) Then
+                        If Main.IsUnuploaded(unzip.zi_FileName, Session("SK_CURRENT_FOLDER").Unuploaded) Then
                             FoundUnuploaded = True
                         Else
                             ' Embedded quotes are doubled and the name is wrapped in quotes so it
                             ' is passed as a single filespec.
-                            Result.Filespec = """" & Main.DeleteDangerouseRoots(Result.zi_FileName.Replace("""", """""")) & """"
-                            Result.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_EXTRACT
+                            unzip.Filespec = """" & Main.DeleteDangerouseRoots(unzip.zi_FileName.Replace("""", """""")) & """"
+                            unzip.ActionDZ = CDUnZipNET.DUZACTION.UNZIP_EXTRACT
                         End If
                     Else
                         ' tempCount counts the entries left, so the last remaining entry is never
                         ' deleted and a message is added instead.
                         If tempCount > 1 Then
-                            ZipResult.ItemList = """" & Main.DeleteDangerouseRoots(Result.zi_FileName.Replace("""", """""")) & """"
-                            ZipResult.ActionDZ = CDZipNET.DZACTION.ZIP_DELETE
+                            zip.ItemList = """" & Main.DeleteDangerouseRoots(unzip.zi_FileName.Replace("""", """""")) & """"
+                            zip.ActionDZ = CDZipNET.DZACTION.ZIP_DELETE
                             tempCount -= 1
                             i -= 1
                         Else
@@ -152,18 +152,18 @@ Public Class extractcontent
             If FoundUnuploaded Then
                 Session("SK_ERROR_MESSAGE") = Session("SK_LANGUAGE").GetText("COMMON", "DISABLED_EXT")
             End If
-            If ResetFolderSize Then
-                Session("SK_ERROR_MESSAGE") &= Main.ZipErrorMessage(ZipResult.ErrorCode)
+            If DeleteMode Then
+                Session("SK_ERROR_MESSAGE") &= Main.ZipErrorMessage(zip.ErrorCode)
             End If
             ' These codes hold only the last action's result.
-            Session("SK_ERROR_MESSAGE") &= Main.UnZipErrorMessage(Result.ErrorCode)
+            Session("SK_ERROR_MESSAGE") &= Main.UnZipErrorMessage(unzip.ErrorCode)
         Else
             Session("SK_ERROR_MESSAGE") = Session("SK_LANGUAGE").GetText("COMMON", "CANT_EXTRACT_QUOTA")
         End If
-        Result = Nothing
-        ZipResult = Nothing
+        unzip = Nothing
+        zip = Nothing
         ' Only extraction asks the next page to refresh.
-        Response.Redirect("viewzipcontent.aspx?fromzip=True" & IIf(Not ResetFolderSize, "&refresh=True", ""))
+        Response.Redirect("viewzipcontent.aspx?fromzip=True" & IIf(Not DeleteMode, "&refresh=True", ""))
     End Sub
 
 End Class

@@ -32,7 +32,7 @@ Public Class extractzip
         Dim nn, i As Integer
         Dim root As String
         Dim extract_size As Double = 0
-        Dim needtoextract As Double
+        Dim RootSize As Double
         Dim bNeedsError As Boolean = False
 
         Dim zip1 As New CDUnZipNET()
@@ -100,7 +100,7 @@ Public Class extractzip
         If Not Session("SK_CURRENT_FOLDER").Quota = 0 Then
             Try
                 ' This is the size already used under the whole root, not just the current folder.
-                needtoextract = Main.GetItemSize(Session("SK_ROOT"))
+                RootSize = Main.GetItemSize(Session("SK_ROOT"))
             Catch e2 As Exception
                 Session("SK_ERROR_MESSAGE") = Session("SK_LANGUAGE").GetText("COMMON", "CANT_GET_SIZE_OF_ROOT") & Session("SK_LANGUAGE").GetText("COMMON", "ERROR_DESCRIPTION") & e2.Message
                 Response.Redirect("list.aspx")
@@ -118,7 +118,7 @@ Public Class extractzip
         End If
         ' The check is a strict less-than. With a quota of 100, 60 already used and 40 unpacked,
         ' the total is 100 and extraction is refused.
-        If Session("SK_CURRENT_FOLDER").Quota = 0 Or (Not Session("SK_CURRENT_FOLDER").Quota = 0 And needtoextract + extract_size < Session("SK_CURRENT_FOLDER").Quota) Then
+        If Session("SK_CURRENT_FOLDER").Quota = 0 Or (Not Session("SK_CURRENT_FOLDER").Quota = 0 And RootSize + extract_size < Session("SK_CURRENT_FOLDER").Quota) Then
             If Not Session("SK_CURRENT_FOLDER").Unuploaded = "" Then
                 ' Filespec becomes a space-separated list of quoted names of the allowed entries.
                 ' If every entry is blocked it stays empty and nothing is extracted.

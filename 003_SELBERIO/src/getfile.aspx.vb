@@ -118,13 +118,13 @@ Public Class getfile
                 iStream = New FileStream(Path, FileMode.Open, FileAccess.Read)
                 bReader = New System.IO.BinaryReader(iStream)
                 ' Total bytes to read:
-                Dim DataLengrh As Long = iStream.Length
+                Dim DataLength As Long = iStream.Length
                 Response.ClearContent()
                 Response.Buffer = True
 
 
                 Response.ContentType = GetMIMEType(UCase(GetExt(Path)))
-                Response.AddHeader("Content-Length", CStr(DataLengrh))
+                Response.AddHeader("Content-Length", CStr(DataLength))
                 If Request.QueryString("view") = "" Then
                     Dim filename As String
                     Dim IE_Client As Boolean = ((Request.ServerVariables("HTTP_USER_AGENT") & "").ToUpper().IndexOf("MSIE") <> -1)
@@ -140,13 +140,13 @@ Public Class getfile
                 End If
                 Dim iPos As Long = 0
                 ' Read the bytes.
-                While iPos < DataLengrh
+                While iPos < DataLength
                     ' Make sure not to read more than is left to read
                     ' Otherwise we will get an error
-                    If DataLengrh < iPos + ChSize Then
+                    If DataLength < iPos + ChSize Then
                         ' The last chunk shrinks to what is left: 2,500,000 bytes go out as
                         ' 1,024,000, 1,024,000 and 452,000.
-                        ChSize = DataLengrh - iPos
+                        ChSize = DataLength - iPos
                     End If
                     ' Write them to the browser
                     Response.BinaryWrite(bReader.ReadBytes(ChSize))

@@ -94,7 +94,7 @@ Public Class onefileprop
             End Try
         Else
             ' Neither a file nor a folder, so skip the attribute update and only report not found.
-            GoTo pressedfolderoption1
+            GoTo notfound
         End If
 
         If Request.Form("already") = "1" Then
@@ -141,7 +141,7 @@ Public Class onefileprop
         ' Stop here so found items never get the not-found message.
         Exit Sub
 
-pressedfolderoption1:
+notfound:
 
         lblerror.Text &= "<font class=""subactionsfont""><img width=""16"" height=""16"" src=""images/errorsmall.gif"">" & String.Format(Session("SK_LANGUAGE").GetText("COMMON", "FILE_OR_FOLDER_NOT_FOUND"), Server.HtmlEncode(Name)) & "</font>"
 

@@ -47,7 +47,7 @@ Public Class Savefile
             Session("SK_ERROR_MESSAGE") = "<img width=""16"" height=""16"" src=""images/errorsmall.gif"">" & _
             String.Format(Session("SK_LANGUAGE").GetText("COMMON", "FILE_NOT_FOUND"), Server.HtmlEncode(fPath))
         Else
-            Dim filesize As Double
+            Dim usedsize As Double
 
             If Session("SK_CURRENT_FOLDER").Quota <> 0 Then
                 Try
@@ -55,7 +55,7 @@ Public Class Savefile
                     ' Projected usage is the root size minus this file's current length. For
                     ' example, a 900-byte root holding a 100-byte file leaves 800, plus the new
                     ' text length.
-                    filesize = GetItemSize(Session("SK_ROOT")) - fi.Length
+                    usedsize = GetItemSize(Session("SK_ROOT")) - fi.Length
                 Catch ex As Exception
                     Session("SK_ERROR_MESSAGE") = "<img width=""16"" height=""16"" src=""images/errorsmall.gif"">" & _
                     Session("SK_LANGUAGE").GetText("COMMON", "CANT_GET_SIZE_OF_ROOT") & _
@@ -68,7 +68,7 @@ Public Class Savefile
 
             ' A quota of 0 means no limit. And binds tighter than Or, and a total equal to the
             ' quota is refused. The new size is counted in characters of the text.
-            If Session("SK_CURRENT_FOLDER").Quota = 0 Or Not Session("SK_CURRENT_FOLDER").Quota = 0 And filesize + text.Length < Session("SK_CURRENT_FOLDER").Quota Then
+            If Session("SK_CURRENT_FOLDER").Quota = 0 Or Not Session("SK_CURRENT_FOLDER").Quota = 0 And usedsize + text.Length < Session("SK_CURRENT_FOLDER").Quota Then
 
                 Dim stream As FileStream
                 Try

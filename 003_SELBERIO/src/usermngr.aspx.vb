@@ -465,9 +465,9 @@ Public Class usermanager
 
         'Apply the same sort that existed on the Column.SortExpression when paging
 
-        Dim grinddata As DataSet
-        grinddata = GetDataSet()
-        BindGrid(grinddata)
+        Dim griddata As DataSet
+        griddata = GetDataSet()
+        BindGrid(griddata)
 
     End Sub
 
